@@ -1,0 +1,363 @@
+Partial Public Class CraftZ
+    Public Function ReadCell(ByRef NameTab_ As String, ByRef Tab_ As Integer, ByRef Cell_ As Integer) As String
+        Dim org As Integer
+        Dim vvvv1 As String
+        Dim vvvv4 As String
+        Dim qqq As Integer
+        Dim layerFilek As String
+        Dim qqqcell As Integer
+        Dim qqqtempy As String
+        Dim qqqtempy8 As String
+        Dim readed As String
+        Dim qqqtempy5 As String
+        Dim MassTab As Integer
+        Dim qqqcount As String = ""
+        On Error GoTo L1
+        qqqtempy5 = ""
+        Dim fle5 As Integer
+        If Resors = "#not#" Or Resors = "" Then
+            qqqtempy = "error: База данных не загружена !"
+            ReadCell = qqqtempy
+            Exit Function
+        Else
+            qqqtempy = "error: Критическая ошибка либо база данных не загружена!"
+            If Dir$(Resors & "\config.dat") = "" And Hex(Asc(Mid$(Test_, 1, 1)) + Asc(Mid$(Test_, 3, 1)) + Asc(Mid$(Test_, 5, 1))) = 128 Then
+                qqqtempy = "error: База данных не найдена, либо не верное подключение !"
+                ReadCell = qqqtempy
+                Exit Function
+            End If
+        End If
+        qqq = FreeFile()
+        FileOpen(qqq, Resors & "\config.dat", OpenMode.Random, RecordLength:=300)
+        vvvv4 = ""
+        FileGet(qqq, vvvv4, 8)
+        Call Pcode(vvvv4)
+        vvvv4 = UTA
+        FilePut(qqq, CStr(Now()), 3)
+        FileGet(qqq, qqqcount, 9)
+        Call Pcode(qqqcount)
+        qqqcount = UTA
+        FileClose(qqq)
+        If CInt(qqqcount) < Cell_ Then
+            qqqtempy = "error: Нет такой строки"
+            ReadCell = qqqtempy
+            FileClose(qqq)
+            Exit Function
+        End If
+
+        If NameTab_ <> "" Then
+            org = 1
+            Do While org <= 195
+                If Tabel_(org, 1) = NameTab_ Then
+                    MassTab = org
+                    Exit Do
+                End If
+                If Tabel_(org, 1) = "" Then
+                    qqqtempy = "error: Таблица не найдена !"
+                    ReadCell = qqqtempy
+                    Exit Function
+                End If
+                org = org + 1
+            Loop
+        Else
+            If Tabel_(Tab_, 1) <> "" Then
+                MassTab = Tab_
+            Else
+                qqqtempy = "error: Таблица не найдена !"
+                ReadCell = qqqtempy
+                Exit Function
+            End If
+        End If
+10:
+        If Cell_ = 0 Then
+            qqqtempy = "error: Нет такой строки !"
+            ReadCell = qqqtempy
+            Exit Function
+        End If
+        FileOpen(qqq, Resors & "\db.dat", OpenMode.Random, RecordLength:=CInt(Sword))
+        vvvv1 = ""
+        FileGet(qqq, vvvv1, Cell_)
+        vvvv1 = Cript(vvvv4, vvvv1, False)
+        readed = vvvv1
+        fle5 = 1
+        qqqtempy8 = ""
+        If readed = "" Then
+            qqqtempy = "error: Строка пуста !"
+            ReadCell = qqqtempy
+            FileClose(qqq)
+            Exit Function
+        End If
+        For org = 1 To MassTab
+            If Tabel_(org, 1) = "" Then
+                qqqtempy5 = "#error#"
+                Exit For
+            End If
+            If Tabel_(org, 2) = "cur" Then
+                qqqcell = 11
+            ElseIf Tabel_(org, 2) = "lng" Then
+                qqqcell = 8
+            ElseIf Tabel_(org, 2) = "bol" Then
+                qqqcell = 1
+            ElseIf Tabel_(org, 2) = "fl" Or Tabel_(org, 2) = "fil" Then
+                qqqcell = 8
+            ElseIf Tabel_(org, 2) = "memo" Then
+                qqqcell = 9
+            ElseIf Tabel_(org, 2) = "text" Then
+                qqqcell = 9
+            ElseIf Tabel_(org, 2) = "num" Then
+                qqqcell = 9
+            ElseIf Tabel_(org, 2) = "label" Then
+                qqqcell = 9
+            Else
+                qqqcell = CInt(Tabel_(org, 2))
+            End If
+            qqqtempy5 = Mid(readed, fle5, qqqcell)
+            fle5 = fle5 + qqqcell
+        Next
+54:
+        FileClose(qqq)
+        If Tabel_(MassTab, 2) = "label" Or Tabel_(MassTab, 2) = "num" Or Tabel_(MassTab, 2) = "text" Or Tabel_(MassTab, 2) = "memo" Then
+            ReadCell = "error: Это могомерный список следует использовать ReadTab"
+            Exit Function
+        End If
+        If Tabel_(MassTab, 2) = "fl" Or Tabel_(MassTab, 2) = "fil" Then
+            layerFilek = Resors & "\fil_" & MassTab & "_" & Cell_
+            If qqqtempy5 = "" Then
+            ElseIf qqqtempy5 = "copyform" Then
+                ReadCell = layerFilek
+                FileClose(qqq)
+                Exit Function
+            ElseIf Dir$(layerFilek) <> "" Then
+                FileOpen(qqq, layerFilek, OpenMode.Input)
+                ReadCell = InputString(qqq, CInt(LOF(qqq)))
+                FileClose(qqq)
+                Exit Function
+            End If
+88:
+            ReadCell = "error: Файл отсутствует"
+            Exit Function
+        End If
+        qqqtempy5 = Replace(qqqtempy5, Chr(18), "")
+        qqqtempy5 = Replace(qqqtempy5, Chr(17), "")
+        ReadCell = RTrim(qqqtempy5)
+        Exit Function
+L1:
+        FileClose(qqq)
+        If msg = True Then MsgBox(qqqtempy, MsgBoxStyle.Critical, "Ошибка")
+        ReadCell = qqqtempy
+    End Function
+    Public Function NewPass(ByRef Login_ As String, ByRef Pass_ As String, ByRef NewLogin_ As String, ByRef NewPass_ As String) As String
+        Dim qqq As Integer
+        Dim vvvk As String
+        Dim pass21 As Long
+        Dim org As Integer
+        Dim apass As String
+        Dim qqvv As String
+        Dim qqvvv As String
+        qqvv = "error: Критическая ошибка !"
+        qqvvv = ""
+        pass21 = 1
+        apass = ""
+        On Error GoTo L0
+        If Resors = "#not#" Or Resors = "" Then
+            NewPass = "error: База данных не загружена !"
+            Exit Function
+        End If
+        vvvk = MD0(Mid$(Login_, 1, 15) & "" & Mid$(Pass_, 1, 15))
+        qqq = FreeFile()
+        FileOpen(qqq, Resors & "\config.dat", OpenMode.Random, RecordLength:=300)
+        FileGet(qqq, qqvvv, 6)
+        If vvvk = qqvvv Then
+            pass21 = pass21 + 1
+            FileGet(qqq, qqvvv, 8)
+        End If
+        For org = 1 To 30
+            apass = apass & Mid(Hex(CInt(Asc(Mid(vvvk, org, 1))) Xor CInt(Asc(Mid(qqvvv, org, 1)))), 1, 1)
+        Next
+        FileGet(qqq, qqvvv, 7)
+        If apass = qqvvv Then
+            pass21 = pass21 + 1
+        End If
+        If pass21 = 3 Then
+            vvvk = MD0(Mid$(NewLogin_, 1, 15) & "" & Mid$(NewPass_, 1, 15))
+            FileGet(qqq, qqvvv, 8)
+            apass = ""
+            For org = 1 To 30
+                apass = apass & Mid(Hex(Asc(Mid$(vvvk, org, 1)) Xor Asc(Mid$(qqvvv, org, 1))), 1, 1)
+            Next
+            FilePut(qqq, vvvk, 6)
+            FilePut(qqq, apass, 7)
+            FileClose(qqq)
+            NewPass = "ok"
+            Exit Function
+        Else
+            qqvv = "error: Неверный логин или пароль"
+        End If
+L0:
+        If msg = True Then MsgBox(qqvv, MsgBoxStyle.Critical, "Ошибка")
+        FileClose(qqq)
+        NewPass = qqvv
+        Exit Function
+    End Function
+    ''' <remarks>Cоздания базы 4 параметра 1 Папка размещения базы 2 Файл declaration 3 Логин 4 Пароль</remarks>
+    Public Function Building_db(ByRef FileDir_ As String, ByRef File_ As String, ByRef Login_ As String, ByRef Pass_ As String) As String
+        Dim qqqdirsv As String
+        On Error GoTo L0
+        qqqdirsv = ""
+        Dim resw() As String
+        Dim qqv As String
+        Dim qqt As String
+        Dim cell As Long
+        Dim fle5 As Long
+        Dim qqq As Integer
+        Dim org As Integer
+        Dim qqqtempy As String = "error: Произошла критическая ошибка"
+        File_ = Replace(File_, "\", "")
+        File_ = Replace(File_, "/", "\")
+        If Right(FileDir_, 1) <> "\" Or Right(FileDir_, 1) <> "/" Then FileDir_ = FileDir_ & "\"
+        If Dir$(FileDir_ & File_) = "" Then
+            qqqtempy = "error: Нет билд файла = " & FileDir_ & File_
+            Return qqqtempy
+        End If
+        If Len(Login_) > 32 Then Login_ = Microsoft.VisualBasic.Left(Login_, 31)
+        If Len(Pass_) > 31 Then Pass_ = Microsoft.VisualBasic.Left(Pass_, 30)
+        ReDim resw(0 To 200)
+        Call Scode("0")
+        resw(1) = UTA
+        resw(2) = Now()
+        resw(3) = Now()
+        resw(4) = Now()
+        resw(5) = vercraftz()
+        resw(6) = MD0(Mid$(Login_, 1, 15) & "" & Mid$(Pass_, 1, 15))
+        Call Scode(CStr(Now()))
+        resw(8) = UTA
+        resw(7) = ""
+        For org = 1 To 30
+            resw(7) = resw(7) & Mid(Hex(Asc(Mid$(resw(6), org, 1)) Xor Asc(Mid$(resw(8), org, 1))), 1, 1)
+        Next
+        resw(9) = "0"
+        resw(10) = ""
+        cell = 10
+        fle5 = 0
+        qqq = FreeFile()
+        qqt = ""
+        FileOpen(qqq, FileDir_ & File_, OpenMode.Input, OpenAccess.Read)
+        For org = 1 To 2000
+            Input(qqq, qqt)
+            qqt = Replace(qqt, Chr(148), "")
+            If org = 1 And Left(StrConv(qqt, VbStrConv.Lowercase), 10) <> "createdb4=" Then
+                qqqtempy = "error: Ошибка в сценарии 'корявый скрипт' !" + Left(qqt, 9)
+                FileClose(qqq)
+                Return qqqtempy
+            End If
+            qqqtempy = "error: Не верно указан путь или имя файла. Либо такая папка существует."
+            If Left(StrConv(qqt, VbStrConv.Lowercase), 10) = "createdb4=" Then
+                qqt = FileDir_ & Replace(qqt, "createdb4=", "") & "\"
+                If Not DirectoryE(qqt) Then MkDir(qqt)
+                If Dir$(qqt & "config.dat") <> "" Then
+                    qqqtempy = "error: База данных уже создана ! " + qqt
+                    qqv = qqqtempy
+                    FileClose(qqq)
+                    Return qqv
+                Else
+                    qqqdirsv = qqt
+                End If
+            ElseIf Left(StrConv(qqt, VbStrConv.Lowercase), 5) = "info=" Then
+                resw(10) = Replace(qqt, "info=", "")
+            ElseIf Left(StrConv(qqt, VbStrConv.Lowercase), 12) = "createtable=" Then
+                qqt = Replace(qqt, "createtable=", "")
+                cell = cell + 1
+                resw(cell) = qqt
+                fle5 = 1
+                If Len(resw(10)) > 280 Then
+                    resw(10) = Microsoft.VisualBasic.Left(resw(10), 280)
+                End If
+            ElseIf qqt = "endbilding" Then
+                Exit For
+            End If
+        Next
+12:
+        FileClose(qqq)
+        qqqtempy = "error: Ошибка при составлении криптографии."
+        If qqqdirsv = "" Then
+            qqqtempy = "error: Не указано название базы данных. Работа программы по установки базы данных прервана."
+            qqv = qqqtempy
+            FileClose(qqq)
+            Return qqv
+        End If
+        If Dir$(qqqdirsv + "config.dat") <> "" Then
+            qqqtempy = "error: База данных с таким названием создана."
+            qqv = qqqtempy
+            FileClose(qqq)
+            Return qqv
+        End If
+        If fle5 = 0 Then
+            qqqtempy = "error: Нет таблиц. Работа программы по установки базы данных прервана."
+            qqv = qqqtempy
+            FileClose(qqq)
+            Return qqv
+        End If
+        qqqtempy = "error: Ошибка при записи в файл."
+        FileOpen(qqq, qqqdirsv + "config.dat", OpenMode.Random, RecordLength:=300)
+        For org = 1 To 10
+            FilePut(qqq, resw(org), org)
+        Next
+        For org = 11 To 201
+            If resw(org) = "" Or org = 201 Then Call Scode(resw(9)) : FilePut(qqq, UTA, 9) : Exit For
+            Call Scode(resw(org))
+            qqv = UTA
+            FilePut(qqq, qqv, org)
+        Next
+13:
+        FileClose(qqq)
+        qqv = "ok"
+        FileClose(qqq)
+        Return qqv
+L0:
+        FileClose(qqq)
+        qqv = qqqtempy
+        If msg = True Then MsgBox(qqqtempy, MsgBoxStyle.Critical, "Ошибка")
+        Return qqv
+    End Function
+    ''' <summary>
+    ''' Проверяет наличие директории
+    ''' </summary>
+    ''' <param name="strPathName"></param>
+    ''' <returns>Возвращает True или False</returns>
+    ''' <remarks></remarks>
+    Public Function DirectoryE(ByVal strPathName As String) As Boolean
+        Try
+            Return System.IO.Directory.Exists(strPathName)
+        Catch
+            Return False
+        End Try
+    End Function
+    Public Function OffConnect() As String
+        Dim org As Integer
+        Dim col As Integer
+        Dim err As String
+        err = ""
+        If Resors = "#not#" Or Resors = "" Then
+            OffConnect = "error: База данных не загружена !"
+            Exit Function
+        End If
+        For org = 1 To 20
+            FileClose(org)
+        Next
+        err = "ok"
+        Try
+            Resors = "#not#"
+            For org = 1 To 197
+                For col = 1 To 2
+                    Tabel_(org, col) = ""
+                Next
+            Next
+        Catch
+            err = "error: Ошибка в очистке массива или передачи данных переменным"
+        End Try
+        Opened = False
+        OffConnect = err
+        Exit Function
+
+    End Function
+End Class
