@@ -314,7 +314,7 @@ L0:
 
         If Len(a) > 20 Then a = Left(a, 20)
 
-        For wx = 1 To Len(a)
+        For wx = Len(a) To 1 Step -1
             NewStr = Mid(a, wx, 1)
 
             If NewStr = "1" Or NewStr = "2" Or NewStr = "3" Or NewStr = "4" Or NewStr = "5" Or NewStr = "6" Or NewStr = "7" Or NewStr = "8" Or NewStr = "9" Or NewStr = "0" Then
@@ -340,7 +340,7 @@ L0:
 
         If Len(a) > 20 Then a = Left(a, 20)
 
-        For wx = 1 To Len(a)
+        For wx = Len(a) To 1 Step -1
             NewStr = Mid(a, wx, 1)
 
             If NewStr = "1" Or NewStr = "2" Or NewStr = "3" Or NewStr = "4" Or NewStr = "5" Or NewStr = "6" Or NewStr = "7" Or NewStr = "8" Or NewStr = "9" Or NewStr = "0" Then

@@ -114,7 +114,7 @@ NextCODE:
         A = CInt(Xx) - 1 'With String
 
         ' Select_ must lie between 1 and the current count.
-        If CInt(Xx) < Select_ Or Select_ = 0 Or CDbl(Xx) = 0 Then b = "error: Такая строка отсутствует" : Exit Function
+        If CInt(Xx) < Select_ Or Select_ = 0 Or CDbl(Xx) = 0 Then b = "error: Такая строка отсутствует" : Return b
         'Что бы работало в сетях и безопасное извленечие обекта
         FileOpen(Resor, KEY_, OpenMode.Random, , , Cout_)
         Xx = Replace(Xx, ",00", "")

@@ -140,7 +140,7 @@ Partial Public Class CraftZ
 0:      FileOpen(FileNum_Resors, Resors + "\tab_" & CStr(NumTab_) & "_" & Cell_, OpenMode.Random, , , Size_Cell)
         Stp = Step_
         Cash_ = ""
-        For Stp = 1 To CH_
+        For Stp = Step_ + 1 To CH_
             FileGet(FileNum_Resors, Cash_, Stp)
             Cash_ = Me.Cript(r_key, Cash_, True)
             Po = 0
@@ -288,7 +288,7 @@ Err_12:
 0:      If Dir(Resors + "\tab_" + NumTab_ + "_" & Cell_) = "" Then FindTabIT = 0 : Exit Function
         FileOpen(FileNum_Resors, Resors + "\tab_" + NumTab_ + "_" & Cell_, OpenMode.Random, , , Size_Cell)
         Stp = Step_
-        For Stp = 1 To CH_
+        For Stp = Step_ + 1 To CH_
             Res_chr = ""
             FileGet(FileNum_Resors, Res_chr, Stp)
             Res_chr = Me.Cript(r_key, Res_chr, True)

@@ -348,6 +348,20 @@ ONE:
             If msg Then MsgBox("Не совместимость версий или повреждение базы данных!", MsgBoxStyle.Critical)
         End Try
     End Sub
+    Private Sub Triplex()
+        'Мусор кодера: без символов ключей KeyS, цифр, пробела и "ъ"
+        ruBBish(1) = "k"
+        ruBBish(2) = "jb"
+        ruBBish(3) = "hx"
+        ruBBish(4) = "vn"
+        ruBBish(5) = "ms"
+        'Примитивы на месте
+        MITAKE_DIM = True
+    End Sub
+    Private Sub Clear_IT()
+        'Очистка атомарных переменных кодера (UTA остается)
+        Sis = "" : The_cols = "" : TVR = "" : III = ""
+    End Sub
 #End Region
 
 End Class
