@@ -382,6 +382,7 @@ L0:
 
         tempS = ""
         line_2 = ""
+        ERROR_SMT = "error: Ошибка при удалении строки !"
 
         On Error GoTo L0
 
@@ -411,6 +412,7 @@ L0:
         Else
 
             Temp_Line = CInt(tempS)
+            If Temp_Line < Cell_ Then FileClose(FileSystem_w) : DelCell = "error: Нет такой строки !" : Exit Function
             Scode(CStr(Temp_Line - 1))
 
             FilePut(FileSystem_w, UTA, 9)
@@ -419,8 +421,6 @@ L0:
             Filed(0) = FileSystem_w
             FileClose(Filed)
 
-
-            If Temp_Line < Cell_ Then DelCell = "error: Нет такой строки !" : Exit Function
 
             'пометка удаления
             FileOpen(FileSystem_w, Resors & "" & "\db.dat", OpenMode.Random, OpenAccess.Default, OpenShare.Default, CInt(Sword))
@@ -447,11 +447,11 @@ L0:
                     If Tabel_(TypeOk, 1) = "" Then Exit For
 
                     If Dir(Resors & "\tab_" & TypeOk & "_" & tempS) <> "" Then
-                        Kill(Resors & "\tab_" & TypeOk & "_" & Cell_)
+                        If Dir(Resors & "\tab_" & TypeOk & "_" & Cell_) <> "" Then Kill(Resors & "\tab_" & TypeOk & "_" & Cell_)
                         Rename(Resors & "\tab_" & TypeOk & "_" & tempS, Resors & "\tab_" & TypeOk & "_" & Cell_)
                     End If
                     If Dir(Resors & "\fil_" & TypeOk & "_" & tempS) <> "" Then
-                        Kill(Resors & "\fil_" & TypeOk & "_" & Cell_)
+                        If Dir(Resors & "\fil_" & TypeOk & "_" & Cell_) <> "" Then Kill(Resors & "\fil_" & TypeOk & "_" & Cell_)
                         Rename(Resors & "\fil_" & TypeOk & "_" & tempS, Resors & "\fil_" & TypeOk & "_" & Cell_)
                     End If
 

@@ -226,6 +226,30 @@ Public Class CraftZTests
     End Sub
 
     <Fact>
+    Public Sub DelCell_moves_the_last_row_with_its_list_into_the_deleted_one()
+        Open()
+        AddRow("one") : AddRow("two")
+        Dim last As Integer = AddRow("three")
+        Db.EditTab("Tags", 0, last, 0, "third")
+        Assert.Equal("ok", Db.DelCell(1))
+        Assert.Equal("2", Db.Status(7))
+        Assert.Equal("three", Db.ReadCell("Title", 0, 1))
+        Assert.Equal("third", Db.ReadTab("Tags", 0, 1, 1))
+        Assert.Equal("ok", Db.DelCell(2))
+        Assert.Equal("1", Db.Status(7))
+        Assert.Equal(0, Db.FindCell("Title", 0, "two"))
+    End Sub
+
+    <Fact>
+    Public Sub DelCell_refuses_a_row_past_the_count_and_keeps_it()
+        Open()
+        AddRow("one") : AddRow("two") : AddRow("three")
+        Assert.Equal("error: Нет такой строки !", Db.DelCell(99))
+        Assert.Equal("3", Db.Status(7))
+        Assert.Equal("three", Db.ReadCell("Title", 0, 3))
+    End Sub
+
+    <Fact>
     Public Sub KillDB_removes_the_base()
         Open()
         AddRow("one")
