@@ -33,7 +33,7 @@ Partial Public Class CraftZ
         FileGet(qqq, vvvv4, 8)
         Call Pcode(vvvv4)
         vvvv4 = UTA
-        FilePut(qqq, CStr(Now()), 3)
+        FilePut(qqq, CStr(Now()), 4)
         FileGet(qqq, qqqcount, 9)
         Call Pcode(qqqcount)
         qqqcount = UTA
@@ -214,7 +214,7 @@ L0:
         Dim qqqtempy As String = "error: Произошла критическая ошибка"
         File_ = Replace(File_, "\", "")
         File_ = Replace(File_, "/", "\")
-        If Right(FileDir_, 1) <> "\" Or Right(FileDir_, 1) <> "/" Then FileDir_ = FileDir_ & "\"
+        If Right(FileDir_, 1) <> "\" And Right(FileDir_, 1) <> "/" Then FileDir_ = FileDir_ & "\"
         If Dir$(FileDir_ & File_) = "" Then
             qqqtempy = "error: Нет билд файла = " & FileDir_ & File_
             Return qqqtempy
@@ -252,7 +252,7 @@ L0:
             End If
             qqqtempy = "error: Не верно указан путь или имя файла. Либо такая папка существует."
             If Left(StrConv(qqt, VbStrConv.Lowercase), 10) = "createdb4=" Then
-                qqt = FileDir_ & Replace(qqt, "createdb4=", "") & "\"
+                qqt = FileDir_ & Replace(qqt, "createdb4=", "", Compare:=CompareMethod.Text) & "\"
                 If Not DirectoryE(qqt) Then MkDir(qqt)
                 If Dir$(qqt & "config.dat") <> "" Then
                     qqqtempy = "error: База данных уже создана ! " + qqt
@@ -263,16 +263,16 @@ L0:
                     qqqdirsv = qqt
                 End If
             ElseIf Left(StrConv(qqt, VbStrConv.Lowercase), 5) = "info=" Then
-                resw(10) = Replace(qqt, "info=", "")
+                resw(10) = Microsoft.VisualBasic.Left(Replace(qqt, "info=", "", Compare:=CompareMethod.Text), 280)
             ElseIf Left(StrConv(qqt, VbStrConv.Lowercase), 12) = "createtable=" Then
-                qqt = Replace(qqt, "createtable=", "")
+                qqt = Replace(qqt, "createtable=", "", Compare:=CompareMethod.Text)
                 cell = cell + 1
                 resw(cell) = qqt
                 fle5 = 1
                 If Len(resw(10)) > 280 Then
                     resw(10) = Microsoft.VisualBasic.Left(resw(10), 280)
                 End If
-            ElseIf qqt = "endbilding" Then
+            ElseIf StrConv(qqt, VbStrConv.Lowercase) = "endbilding" Then
                 Exit For
             End If
         Next

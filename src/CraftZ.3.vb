@@ -49,7 +49,7 @@ Partial Public Class CraftZ
             If Dir(FileConf_) = "" Then
                 ERROR_SMT = "error: База данных не найдена : " & FileConf_
                 'Смена режима работы ошибка
-                Resors = "#not#" Or Resors = ""
+                Resors = "#not#"
                 Connect_db = ERROR_SMT
                 Exit Function
 
@@ -87,7 +87,7 @@ Partial Public Class CraftZ
                         ERROR_SMT = "error: Таблица не найдена !"
                         Connect_db = ERROR_SMT
                         'Смена режима работы ошибка
-                        Resors = "#not#" Or Resors = ""
+                        Resors = "#not#"
                         ReDim Filed(0)
                         Filed(0) = FileConfs
                         FileClose(Filed)
@@ -173,7 +173,7 @@ Partial Public Class CraftZ
                     Next
                 Next
                 ERROR_SMT = "stop: Логин или пароль не верны ! В доступе отказано"
-                Resors = "#not#" Or Resors = ""
+                Resors = "#not#"
 
                 GoTo 12
 
@@ -219,15 +219,15 @@ Partial Public Class CraftZ
 
         Dim tempS As String, FileInfo As Integer, s As String
         Dim Filed() As Integer
-        FileInfo = FreeFile
-        FileOpen(FileInfo, Resors & "" & "\config.dat", OpenMode.Random, OpenAccess.Default, OpenShare.Default, 300)
-
         tempS = ""
 
         If Resors = "#not#" Or Resors = "" Then
             Status = "error: База данных не загружена !"
             Exit Function
         End If
+
+        FileInfo = FreeFile
+        FileOpen(FileInfo, Resors & "" & "\config.dat", OpenMode.Random, OpenAccess.Default, OpenShare.Default, 300)
 
         If INfo = 0 Then
             s = "==== Помощь ====" & Chr(13) & _
@@ -343,12 +343,13 @@ L0:
         For wx = Len(a) To 1 Step -1
             NewStr = Mid(a, wx, 1)
 
-            If NewStr = "1" Or NewStr = "2" Or NewStr = "3" Or NewStr = "4" Or NewStr = "5" Or NewStr = "6" Or NewStr = "7" Or NewStr = "8" Or NewStr = "9" Or NewStr = "0" Then
+            If NewStr = "1" Or NewStr = "2" Or NewStr = "3" Or NewStr = "4" Or NewStr = "5" Or NewStr = "6" Or NewStr = "7" Or NewStr = "8" Or NewStr = "9" Or NewStr = "0" Or NewStr = "," Or NewStr = "." Then
             Else
                 a = Replace(a, NewStr, "")
             End If
         Next wx
 
+        a = Replace(a, ".", ",")
         a = FormatCurrency(Mid(a, 1, 11))
 
         Return a

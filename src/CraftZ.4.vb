@@ -16,7 +16,7 @@ Partial Public Class CraftZ
         Dim pos_x As Integer
 
         On Error GoTo flag1
-        Dim Errorlog As String
+        Dim Errorlog As String = "error: Критическая ошибка либо база данных не загружена!"
         Dim Path As String
         Dim xTab As Integer
         Dim Otvet As String
@@ -27,7 +27,7 @@ Partial Public Class CraftZ
             Return "error: База данных не загружена !"
         End If
 
-        If Dir(Resors & "\config.dat") = "" And Hex(Asc(Mid(Test_, 1, 1)) + Asc(Mid(Test_, 3, 1)) + Asc(Mid(Test_, 5, 1))) = 128 Then Otvet = "error: База данных не найдена !"
+        If Dir(Resors & "\config.dat") = "" And Hex(Asc(Mid(Test_, 1, 1)) + Asc(Mid(Test_, 3, 1)) + Asc(Mid(Test_, 5, 1))) = 128 Then Otvet = "error: База данных не найдена !" : Return Otvet
 
 
         Dim pcod As String
@@ -79,7 +79,7 @@ Partial Public Class CraftZ
                 End If
                 tel = tel & Opt_Cell("", gas)
             Next
-49:         FilePut(nxs, tel, CType(pcod, Integer))
+49:         FilePut(nxs, Cript(pas, tel, True), CType(pcod, Integer))
             FileClose(nxs)
             FileOpen(nxs, Resors & "\config.dat", OpenMode.Random, , , 300)
             FilePut(nxs, CStr(Now()), 3)
@@ -101,7 +101,7 @@ Partial Public Class CraftZ
             Next
         Else : If Tabel_(Tab_, 1) <> "" Then xTab = Tab_ Else Otvet = "error: Такой таблици не существует !" : Return Otvet
         End If
-
+        If Tabel_(xTab, 2) <> "label" And Tabel_(xTab, 2) <> "num" And Tabel_(xTab, 2) <> "text" And Tabel_(xTab, 2) <> "memo" Then Return "error: Нет многомерного списка используете команду EditCell"
 
 10:     Path = Resors & "\tab_" & xTab & "_" & Cell_
 
@@ -183,7 +183,8 @@ Partial Public Class CraftZ
 
 
         FileOpen(nxs, Path, OpenMode.Random, , , fix_)
-        Text_Tab = Cript(pas, Text_, False)
+        ' The entry is cut to its record (less the string's 2-byte length), as a field is cut to its width.
+        Text_Tab = Cript(pas, Left(Text_, fix_ - 2), True)
         If pos_x = 0 Then pos_x = 1
         FilePut(nxs, Text_Tab, pos_x)
         FileClose(nxs)
@@ -232,7 +233,7 @@ flag1:  FileClose(nxs)
         FileOpen(nxs, Resors & "\config.dat", OpenMode.Random, , , 300)
         pas = ""
         FileGet(nxs, pas, 8) : Call Pcode(pas) : pas = UTA
-        FilePut(nxs, CStr(Now()), 3)
+        FilePut(nxs, CStr(Now()), 4)
 
         pcod = "" : FileGet(nxs, pcod, 9) : Call Pcode(pcod) : pcod = UTA
 

@@ -18,7 +18,7 @@ Partial Public Class CraftZ
         Dim SIZEBASE, SIZETAB, KEY_, _2, _3, Kz_, b, Y, skey, LogBB, LogTT, b_, Xx As String
         Dim Resor, StepP, p, Cout_, TableID, StepL, X As Integer
         Dim A, Rez As Long
-        Dim s As String = ""
+        Dim s As String = "error: Ошибка при удалении записи списка !"
         'CHEK-FILE C.A.P.W
         If Resors = "#not#" Or Resors = "" Then DelTab = "error: База данных не загружена !" : Exit Function
         If Dir$(Resors & "\config.dat") = "" And Hex(Asc(Mid$(Test_, 1, 1)) + Asc(Mid$(Test_, 3, 1)) + Asc(Mid$(Test_, 5, 1))) = 128 Then DelTab = "error: База данных не найдена !" : Exit Function

@@ -1,8 +1,8 @@
 Partial Public Class CraftZ
 
     ''' <summary>
-    ''' Returns the first record number, counting from 1, in the table's cell file whose leading
-    ''' field contains Find. It returns 0 when nothing matches and -1 when access is refused, the
+    ''' Returns the first record number, counting from 1, in the table's cell file whose entry
+    ''' contains Find. It returns 0 when nothing matches and -1 when access is refused, the
     ''' table is unknown, the type is unsupported, or any error occurs.
     ''' </summary>
     Public Function FindTab(ByRef NameTab_ As String, ByRef Tab_ As Integer, ByRef Cell_ As Integer, ByRef Find As String, Optional ByVal Step_ As Integer = 0) As Integer
@@ -148,7 +148,7 @@ Partial Public Class CraftZ
             Po = Po + 1
             Cash_ = RTrim(Cash_)
             Cash_ = StrConv(Cash_, VbStrConv.Lowercase)
-            Cash_ = RTrim(Mid(Cash_, Ra, Tabel_(Po, 2)))
+            Cash_ = RTrim(Mid(Cash_, Ra, Size_Cell))
             ' Substring test: a match anywhere in the field counts.
             If (InStr(StrConv(Cash_, VbStrConv.Lowercase), Find) = 0) Then Continue For
             FindTab = Stp : GoTo 46

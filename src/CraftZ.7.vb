@@ -31,7 +31,7 @@ Partial Public Class CraftZ
         FileGet(f_file, code_, 8)
         Pcode(code_)
         code_ = UTA
-        FilePut(f_file, CStr(Now), 3)
+        FilePut(f_file, CStr(Now), 4)
         Dim slot_last As String = "" : FileGet(f_file, slot_last, 9) : Pcode(slot_last) : slot_last = UTA
         FileClose(f_file)
         '***** если нет слотов на запрашиваемую таблицу 

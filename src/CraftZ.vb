@@ -153,7 +153,7 @@ Partial Public Class CraftZ
                 If Tabel_(dd, 2) <> "cur" And Tabel_(dd, 2) <> "lng" And Tabel_(dd, 2) <> "bol" And Tabel_(dd, 2) <> "fl" And Tabel_(dd, 2) <> "fil" And Tabel_(dd, 2) <> "memo" And Tabel_(dd, 2) <> "text" And Tabel_(dd, 2) <> "num" And Tabel_(dd, 2) <> "label" Then inf = Tabel_(dd, 2)
                 Z = Z & Opt_Cell("", inf)
             Next
-49:             FilePut(h, Z, Cell_, False)
+49:             FilePut(h, Cript(CodePass, Z, True), Cell_, False)
             FileClose(h)
         End If
         FileClose(h)
@@ -259,6 +259,7 @@ Partial Public Class CraftZ
                                     PrintLine(fh, Text_)
                                     FileClose(fh)
                                     Text_ = "pathfile"
+                                    V = Text_
                                 ElseIf Dir(Text_, vbNormal) = "" Then
                                     V = "0"
                                 End If
@@ -280,7 +281,7 @@ Partial Public Class CraftZ
         Return Cell_
         'Обработчик ошибки
 er:
-        FileClose(h)
+        FileClose(h, fh)
         If msg = True Then MsgBox(Result, MsgBoxStyle.Critical, "Ошибка")
         Return Result
     End Function

@@ -89,10 +89,16 @@ Public Class CraftZTests
         Assert.Equal("12", Db.ReadCell("Count", 0, row))
         Assert.Equal("1", Db.ReadCell("Active", 0, row))
         Assert.StartsWith(FormatNumber(250), Db.ReadCell("Price", 0, row))
+        Db.EditCell("Price", 0, row, "10,5")
+        Assert.StartsWith(FormatNumber(10.5), Db.ReadCell("Price", 0, row))
         Db.EditCell("Title", 0, row, "A very long title indeed")
         Assert.Equal("A very long tit", Db.ReadCell("Title", 0, row))
         Db.EditCell("Active", 0, row, "x")
         Assert.Equal("0", Db.ReadCell("Active", 0, row))
+        ' Новая строка без заголовка: ее пустое поле находится как пустое
+        Dim counted As Integer = 0
+        Db.EditCell("Count", 0, counted, "7")
+        Assert.Equal(counted, Db.FindCellIT("Title", 0, ""))
     End Sub
 
     <Fact>
@@ -127,6 +133,8 @@ Public Class CraftZTests
         Dim copy As String = Db.ReadCell("Doc", 0, other)
         Assert.EndsWith("fil_5_2", copy)
         Assert.Equal("second", File.ReadAllText(copy))
+        Db.EditCell("Doc", 0, other, source & "")
+        Assert.Equal(source & vbCrLf, Db.ReadCell("Doc", 0, other))
         Db.EditCell("Doc", 0, row, "")
         Assert.Equal("error: Файл отсутствует", Db.ReadCell("Doc", 0, row))
     End Sub
@@ -145,10 +153,13 @@ Public Class CraftZTests
         Assert.Equal(2, Db.FiXTab("Tags", 0, row))
         Assert.Equal("blue", Db.ReadTab("Tags", 0, row, 1))
         Assert.Equal("yellow", Db.ReadTab("", 6, row, 2))
+        Assert.Equal("3", Db.EditTab("Tags", 0, row, 0, New String("x"c, 120)))
+        Assert.Equal(New String("x"c, 108), Db.ReadTab("Tags", 0, row, 3))
         Dim notes As Integer = 0
         Assert.Equal("1", Db.EditTab("Notes", 0, notes, 0, "a new row for a memo"))
         Assert.Equal(2, notes)
         Assert.Equal("a new row for a memo", Db.ReadTab("Notes", 0, notes, 1))
+        Assert.Equal(notes, Db.FindCellIT("Title", 0, ""))
     End Sub
 
     <Fact>
@@ -161,6 +172,7 @@ Public Class CraftZTests
         Assert.Equal("error: Такая строка отсутствует", Db.DelTab("Tags", 0, row, 2))
         Assert.Equal("error: Нет многомерного списка используете команду ReadCell", Db.ReadTab("Title", 0, row, 1))
         Assert.Equal("error: Нет многомерного списка используете команду DelCell", Db.DelTab("Title", 0, row, 1))
+        Assert.Equal("error: Ошибка при удалении записи списка !", Db.DelTab("", 250, row, 1))
         Assert.Equal(0, Db.FiXTab("Title", 0, row))
         Assert.Equal("error: Нет такой строки", Db.ReadTab("Tags", 0, 9, 1))
         Assert.Equal("error: Нет такой строки", Db.DelTab("Tags", 0, 9, 1))
@@ -205,6 +217,12 @@ Public Class CraftZTests
         Assert.Equal(-1, Db.FindTab("Title", 0, row, "one"))
         Assert.Equal(-1, Db.FindTabIT("Count", 0, row, "1"))
         Assert.Equal(-1, Db.FindTab("Tags", 0, 9, "wine"))
+        ' Первый столбец базы - список
+        Assert.Equal("ok", Build("createdb4=Lists", "createtable=Tags-text", "endbilding"))
+        Assert.Equal("ok", Db.Connect_db("user", "pass", Folder & "/Lists/config.dat"))
+        Dim first As Integer = 0
+        Db.EditTab("Tags", 0, first, 0, "green tea")
+        Assert.Equal(1, Db.FindTab("Tags", 0, first, "tea"))
     End Sub
 
     <Fact>
