@@ -137,7 +137,6 @@ Partial Public Class CraftZ
 
             Next
 
-10:
             FileGet(FileConfs, Test_0, 6)
 
             FileGet(FileConfs, NewStr, 7)

@@ -1,11 +1,4 @@
-Imports System.Math
-Imports System.IO
 Partial Public Class CraftZ
-
-#Region " Списки "
-
-#End Region
-
 
     ''' <summary>
     ''' Removes entry Select_ from the list file of record Cell_ in a list column and writes the
@@ -15,9 +8,9 @@ Partial Public Class CraftZ
         'Удаляет строку из таблици                                               ...\BASE\tab_X_#
         'DelTab(NameTab_,Tab_,Cell_,Select_)                                     ByVal NameTab_ As String, ByVal Tab_ As Integer, ByVal Cell_ As Integer, ByVal Select_ As Integer
         On Error GoTo Err_
-        Dim SIZEBASE, SIZETAB, KEY_, _2, _3, Kz_, b, Y, skey, LogBB, LogTT, b_, Xx As String
-        Dim Resor, StepP, p, Cout_, TableID, StepL, X As Integer
-        Dim A, Rez As Long
+        Dim SIZEBASE, SIZETAB, KEY_, _2, _3, b, LogBB, b_, Xx As String
+        Dim Resor, StepP, Cout_, TableID, StepL, X As Integer
+        Dim A As Long
         Dim s As String = "error: Ошибка при удалении записи списка !"
         'CHEK-FILE C.A.P.W
         If Resors = "#not#" Or Resors = "" Then DelTab = "error: База данных не загружена !" : Exit Function
@@ -49,8 +42,6 @@ Partial Public Class CraftZ
                 DelTab = "error: Такой таблици не существует !" : Exit Function
             End If
         End If
-
-NextCODE:
 
         If Cell_ = 0 Then 'АНАЛИЗ УЧЕТВЕРТЫЙ
             DelTab = "error: Нет такой строки !"
@@ -203,9 +194,8 @@ Err_:   FileClose(Resor)
         '..\Sistem\db.dat
         'FindCell(Nametab,tab_,find,step)                              NameTab_ As String,ByVal Tab_ As Integer,ByVal Find As String, Optional Step_ As Integer=0 
         On Error GoTo Err_
-        Dim SIZEBASE, SIZETAB, _1, _2, B As String
-        Dim i, i2, Resor, StepP, Step_L, TableID, X, Y, KEY_, Cell_ As Integer
-        Dim A As Long
+        Dim SIZEBASE, SIZETAB, _1, _2 As String
+        Dim i, i2, Resor, TableID, X, Y, KEY_, Cell_ As Integer
         ' Find is ByRef, so the caller's variable is lowercased as well.
         Find = StrConv(Find, vbLowerCase)
         'CHEK-FILE C.A.P.W
@@ -245,7 +235,6 @@ Err_:   FileClose(Resor)
         ' plain numeric width get past these checks.
         If Tabel_(TableID, 2) = "cur" Or Tabel_(TableID, 2) = "lng" Or Tabel_(TableID, 2) = "bol" Or Tabel_(TableID, 2) = "fl" Or Tabel_(TableID, 2) = "fil" Then Return -1 ' Это Линейный тип
         If Tabel_(TableID, 2) = "memo" Or Tabel_(TableID, 2) = "text" Or Tabel_(TableID, 2) = "num" Or Tabel_(TableID, 2) = "label" Then Return -1 ' Это многомерный список
-NextCODE:
         If Dir$(Resors & "\db.dat") = "" Then Return -1      'en              db_A_B
         FileOpen(Resor, Resors & "\db.dat", OpenMode.Random, , , CInt(Sword))
         i = Step_
@@ -282,7 +271,6 @@ NextCODE:
             ' The slice width is read as a number from the column type, which the checks above
             ' ensure is numeric.
             _1 = RTrim(Mid$(_1, KEY_, CInt(Tabel_(i2, 2))))
-NextCODE2:
             If InStr(StrConv(_1, vbLowerCase), Find) = 0 Then Continue Do
             Y = i
             Exit Do
@@ -302,9 +290,8 @@ Err_:   FileClose(Resor)
         '..\Sistem\db.dat
         'FindCell(Nametab,tab_,find,step)                              NameTab_ As String,ByVal Tab_ As Integer,ByVal Find As String, Optional Step_ As Integer=0 
         On Error GoTo Err_
-        Dim SIZEBASE, SIZETAB, _1, _2, B As String
-        Dim i, i2, Resor, StepP, Step_L, TableID, i3, X, Y, KEY_, Cell_ As Integer
-        Dim A As Long
+        Dim SIZEBASE, SIZETAB, _1, _2 As String
+        Dim i, i2, Resor, TableID, i3, X, Y, KEY_, Cell_ As Integer
         Find = StrConv(Find, vbLowerCase)
         'CHEK-FILE C.A.P.W
         If Resors = "#not#" Or Resors = "" Then Return -1 'error В своем проге
@@ -337,7 +324,6 @@ Err_:   FileClose(Resor)
         End If
         If Tabel_(TableID, 2) = "cur" Or Tabel_(TableID, 2) = "lng" Or Tabel_(TableID, 2) = "bol" Or Tabel_(TableID, 2) = "fl" Or Tabel_(TableID, 2) = "fil" Then Return -1 ' Это Линейный тип
         If Tabel_(TableID, 2) = "memo" Or Tabel_(TableID, 2) = "text" Or Tabel_(TableID, 2) = "num" Or Tabel_(TableID, 2) = "label" Then Return -1 ' Это многомерный список
-NextCODE:
         If Dir$(Resors & "\db.dat") = "" Then Return -1      'en              db_A_B
         FileOpen(Resor, Resors & "\db.dat", OpenMode.Random, , , CInt(Sword))
         i = Step_

@@ -1,11 +1,4 @@
-Imports Microsoft.CSharp
-Imports System.IO
-
 Partial Public Class CraftZ
-
-
-#Region " Variables "
-#End Region
 
 #Region "Команды"
 
@@ -79,7 +72,7 @@ Partial Public Class CraftZ
                 End If
                 tel = tel & Opt_Cell("", gas)
             Next
-49:         FilePut(nxs, Cript(pas, tel, True), CType(pcod, Integer))
+            FilePut(nxs, Cript(pas, tel, True), CType(pcod, Integer))
             FileClose(nxs)
             FileOpen(nxs, Resors & "\config.dat", OpenMode.Random, , , 300)
             FilePut(nxs, CStr(Now()), 3)
@@ -103,7 +96,7 @@ Partial Public Class CraftZ
         End If
         If Tabel_(xTab, 2) <> "label" And Tabel_(xTab, 2) <> "num" And Tabel_(xTab, 2) <> "text" And Tabel_(xTab, 2) <> "memo" Then Return "error: Нет многомерного списка используете команду EditCell"
 
-10:     Path = Resors & "\tab_" & xTab & "_" & Cell_
+        Path = Resors & "\tab_" & xTab & "_" & Cell_
 
         Errorlog = "error: Стандарная функция edit работает не верно"
 
@@ -172,7 +165,7 @@ Partial Public Class CraftZ
             Read_ = Opt_Cell(Read_, size_)
             Text_Tab = Text_Tab + Read_
         Next
-56:     Text_Tab = Cript(pas, Text_Tab, True)
+        Text_Tab = Cript(pas, Text_Tab, True)
 
         ' The row with the updated count is saved before the entry itself is written.
         FilePut(nxs, Text_Tab, Cell_)
@@ -256,7 +249,7 @@ flag1:  FileClose(nxs)
             Next
         Else : If Tabel_(Tab_, 1) <> "" Then xTab = Tab_ Else Otvet = "error: Такой таблици не существует !" : Return Otvet
         End If
-10:     If Cell_ = 0 Then Otvet = "error: Нет такой строки !" : Return Otvet
+        If Cell_ = 0 Then Otvet = "error: Нет такой строки !" : Return Otvet
 
         FileOpen(nxs, Resors & "\db.dat", OpenMode.Random, , , CInt(Sword))
         read_content = ""
@@ -301,7 +294,7 @@ flag1:  FileClose(nxs)
             razrad = razrad + size_
 
         Next
-54:     FileClose(nxs)
+        FileClose(nxs)
 
         If Tabel_(xTab, 2) = "label" Or Tabel_(xTab, 2) = "num" Or Tabel_(xTab, 2) = "text" Or Tabel_(xTab, 2) = "memo" Then
             If Asc(Left(ReadTab, 1)) = "17" Then ReadTab = Replace(ReadTab, Chr(17), "")

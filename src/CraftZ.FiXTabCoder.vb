@@ -1,6 +1,5 @@
 Option Strict Off
 Option Explicit On
-Imports VB = Microsoft.VisualBasic
 
 Partial Public Class CraftZ
 
@@ -68,7 +67,6 @@ Readie:
         record_An = Cript(code_, record_An, False)
         Dim record_memo_ As String = record_An
         number_N = 1
-        Dim record_field_ As String = ""
         If record_memo_ = "" Then
             FiXTab = CInt("0") : FileClose(f_file) : Exit Function
         End If
@@ -101,7 +99,6 @@ Readie:
             conv_memo_ = Mid(record_memo_, number_N, length_)
             number_N = number_N + length_
         Next X
-54:
         FileClose(f_file)
         If Tabel_(Tag_N, 2) = "label" Or Tabel_(Tag_N, 2) = "num" Or Tabel_(Tag_N, 2) = "text" Or Tabel_(Tag_N, 2) = "memo" Then
             If conv_memo_ = "" Then
@@ -330,7 +327,7 @@ ONE:
                 If red_ = MARFA Then air = mar : Marine() : Exit For
             Next mar
             '-----/////////////////////// сортировка мусорных символов ///////////////////////
-100:        Triplex()
+            Triplex()
             For mar = 1 To 5
                 Ily_Val_ = Replace(Ily_Val_, ruBBish(mar), "") '  перевод строки в исходную копию
             Next mar
@@ -340,7 +337,7 @@ ONE:
                     If pich = KeyS(rock) Then ret_sens = rock
                 Next rock
                 If zero_ = 3 Then zero_ = 0 : SAM = CInt(conv_code_) : conv_code_ = SAM - Charm_ : seca = Chr(CInt(conv_code_)) : conv_code_ = "" : conv_ = conv_ & seca
-10:             conv_code_ = conv_code_ + ret_sens
+                conv_code_ = conv_code_ + ret_sens
                 zero_ = zero_ + 1
             Next mar
             UTA = conv_
@@ -360,7 +357,7 @@ ONE:
     End Sub
     Private Sub Clear_IT()
         'Очистка атомарных переменных кодера (UTA остается)
-        Sis = "" : The_cols = "" : TVR = "" : III = ""
+        Sis = "" : III = ""
     End Sub
 #End Region
 

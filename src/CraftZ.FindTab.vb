@@ -8,7 +8,7 @@ Partial Public Class CraftZ
     Public Function FindTab(ByRef NameTab_ As String, ByRef Tab_ As Integer, ByRef Cell_ As Integer, ByRef Find As String, Optional ByVal Step_ As Integer = 0) As Integer
         Dim Stp, x As Integer, Size_Cell As Integer, Len As String
         Dim CH_ As Integer, FileNum_Resors As Integer, NumTab_ As Integer
-        Dim Po As Integer, STP_Bin As Integer, r_key As String, Ra As Integer
+        Dim STP_Bin As Integer, r_key As String, Ra As Integer
         Dim Cash_ As String, Recving_Data As String, Num_cell As String, x_read As Integer
 
         Len = ""
@@ -52,7 +52,7 @@ Partial Public Class CraftZ
             GoTo 38
         End If
 
-10:     If Dir(Resors + "\db.dat") = "" Then GoTo 38
+        If Dir(Resors + "\db.dat") = "" Then GoTo 38
 
         ' These types cannot be searched. The string "-1" converts to the Integer -1.
         If Tabel_(NumTab_, 2) = "cur" Or Tabel_(NumTab_, 2) = "lng" Or Tabel_(NumTab_, 2) = "bol" Or Tabel_(NumTab_, 2) = "fl" Or Tabel_(NumTab_, 2) = "fil" Then FindTab = "-1" : Exit Function
@@ -115,7 +115,7 @@ Partial Public Class CraftZ
             Len = Mid(Num_cell, x_read, STP_Bin)
             x_read = STP_Bin + x_read
         Next
-54:     FileClose(FileNum_Resors)
+        FileClose(FileNum_Resors)
         If Tabel_(NumTab_, 2) = "label" Or Tabel_(NumTab_, 2) = "num" Or Tabel_(NumTab_, 2) = "text" Or Tabel_(NumTab_, 2) = "memo" Then
             If Len = "" Then
                 Len = "0"
@@ -143,9 +143,7 @@ Partial Public Class CraftZ
         For Stp = Step_ + 1 To CH_
             FileGet(FileNum_Resors, Cash_, Stp)
             Cash_ = Me.Cript(r_key, Cash_, True)
-            Po = 0
             Ra = 1
-            Po = Po + 1
             Cash_ = RTrim(Cash_)
             Cash_ = StrConv(Cash_, VbStrConv.Lowercase)
             Cash_ = RTrim(Mid(Cash_, Ra, Size_Cell))
@@ -153,7 +151,7 @@ Partial Public Class CraftZ
             If (InStr(StrConv(Cash_, VbStrConv.Lowercase), Find) = 0) Then Continue For
             FindTab = Stp : GoTo 46
         Next
-45:     FindTab = 0
+        FindTab = 0
 46:     FileClose(FileNum_Resors)
         Exit Function
 
@@ -172,7 +170,7 @@ Err_12:
     Public Function FindTabIT(ByRef NameTab_ As String, ByRef Tab_ As Integer, ByRef Cell_ As Integer, ByRef Find As String, Optional ByVal Step_ As Integer = 0) As Integer
         Dim Stp, x As Integer, Size_Cell As Integer, Len As String
         Dim CH_ As Integer, FileNum_Resors As Integer, NumTab_ As String
-        Dim Po As Integer, STP_Bin As Integer, r_key As String, Res_chr As String
+        Dim STP_Bin As Integer, r_key As String, Res_chr As String
         Dim Cash_ As String, Recving_Data As String, Num_cell As String, x_read As Integer
 
         Len = ""
@@ -211,7 +209,7 @@ Err_12:
             GoTo 38
         End If
 
-10:     If Dir(Resors + "\db.dat") = "" Then GoTo 38
+        If Dir(Resors + "\db.dat") = "" Then GoTo 38
 
         If Tabel_(NumTab_, 2) = "cur" Or Tabel_(NumTab_, 2) = "lng" Or Tabel_(NumTab_, 2) = "bol" Or Tabel_(NumTab_, 2) = "fl" Or Tabel_(NumTab_, 2) = "fil" Then FindTabIT = -1 : Exit Function
         If Tabel_(NumTab_, 2) = "memo" Then
@@ -266,7 +264,7 @@ Err_12:
             Len = Mid(Num_cell, x_read, STP_Bin)
             x_read = STP_Bin + x_read
         Next
-54:     FileClose(FileNum_Resors)
+        FileClose(FileNum_Resors)
         If Tabel_(NumTab_, 2) = "label" Or Tabel_(NumTab_, 2) = "num" Or Tabel_(NumTab_, 2) = "text" Or Tabel_(NumTab_, 2) = "memo" Then
             If Len = "" Then
                 Len = "0"
@@ -292,13 +290,12 @@ Err_12:
             Res_chr = ""
             FileGet(FileNum_Resors, Res_chr, Stp)
             Res_chr = Me.Cript(r_key, Res_chr, True)
-            Po = 0
             Res_chr = RTrim(Res_chr)
             Res_chr = StrConv(Res_chr, VbStrConv.Lowercase)
             ' Only the record is trimmed, so a Find with trailing spaces never matches.
             If Find = Res_chr Then FindTabIT = Stp : GoTo 46
         Next
-45:     FindTabIT = 0
+        FindTabIT = 0
 46:     FileClose(FileNum_Resors)
         Exit Function
 

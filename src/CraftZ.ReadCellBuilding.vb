@@ -7,7 +7,6 @@ Partial Public Class CraftZ
         Dim layerFilek As String
         Dim qqqcell As Integer
         Dim qqqtempy As String
-        Dim qqqtempy8 As String
         Dim readed As String
         Dim qqqtempy5 As String
         Dim MassTab As Integer
@@ -68,7 +67,6 @@ Partial Public Class CraftZ
                 Exit Function
             End If
         End If
-10:
         If Cell_ = 0 Then
             qqqtempy = "error: Нет такой строки !"
             ReadCell = qqqtempy
@@ -80,7 +78,6 @@ Partial Public Class CraftZ
         vvvv1 = Cript(vvvv4, vvvv1, False)
         readed = vvvv1
         fle5 = 1
-        qqqtempy8 = ""
         If readed = "" Then
             qqqtempy = "error: Строка пуста !"
             ReadCell = qqqtempy
@@ -114,7 +111,6 @@ Partial Public Class CraftZ
             qqqtempy5 = Mid(readed, fle5, qqqcell)
             fle5 = fle5 + qqqcell
         Next
-54:
         FileClose(qqq)
         If Tabel_(MassTab, 2) = "label" Or Tabel_(MassTab, 2) = "num" Or Tabel_(MassTab, 2) = "text" Or Tabel_(MassTab, 2) = "memo" Then
             ReadCell = "error: Это могомерный список следует использовать ReadTab"
@@ -133,7 +129,6 @@ Partial Public Class CraftZ
                 FileClose(qqq)
                 Exit Function
             End If
-88:
             ReadCell = "error: Файл отсутствует"
             Exit Function
         End If
@@ -276,7 +271,6 @@ L0:
                 Exit For
             End If
         Next
-12:
         FileClose(qqq)
         qqqtempy = "error: Ошибка при составлении криптографии."
         If qqqdirsv = "" Then
@@ -308,7 +302,6 @@ L0:
             qqv = UTA
             FilePut(qqq, qqv, org)
         Next
-13:
         FileClose(qqq)
         qqv = "ok"
         FileClose(qqq)
@@ -355,7 +348,6 @@ L0:
         Catch
             err = "error: Ошибка в очистке массива или передачи данных переменным"
         End Try
-        Opened = False
         OffConnect = err
         Exit Function
 

@@ -2,11 +2,9 @@
 Partial Public Class CraftZ
     ' Таблица ключей 
     Dim KeyS(9) As String
-    ' Таблица символов для кодирования (изменить для каждой базы)
-    Dim WWW As String
     Dim air As Int64
     'Атомарные переменные диалога
-    Dim Sis, The_cols, TVR, III As String
+    Dim Sis, III As String
     'Кодер
     Dim ruBBish(5) As String
     Dim Koding(20) As String
@@ -22,7 +20,6 @@ Partial Public Class CraftZ
     'Обьявляем переменные
     Dim MITAKE_DIM As Boolean
     Dim Cross_line As Boolean = True
-    Dim Opened As Boolean = False
     Dim msg As Boolean = False
 
     Public Function MITAKE() As Boolean
@@ -153,7 +150,7 @@ Partial Public Class CraftZ
                 If Tabel_(dd, 2) <> "cur" And Tabel_(dd, 2) <> "lng" And Tabel_(dd, 2) <> "bol" And Tabel_(dd, 2) <> "fl" And Tabel_(dd, 2) <> "fil" And Tabel_(dd, 2) <> "memo" And Tabel_(dd, 2) <> "text" And Tabel_(dd, 2) <> "num" And Tabel_(dd, 2) <> "label" Then inf = Tabel_(dd, 2)
                 Z = Z & Opt_Cell("", inf)
             Next
-49:             FilePut(h, Cript(CodePass, Z, True), Cell_, False)
+            FilePut(h, Cript(CodePass, Z, True), Cell_, False)
             FileClose(h)
         End If
         FileClose(h)
@@ -179,7 +176,7 @@ Partial Public Class CraftZ
             End If
         End If
 
-10:         FileOpen(h, Resors & "\db.dat", OpenMode.Random, , OpenShare.Shared, Sword)
+        FileOpen(h, Resors & "\db.dat", OpenMode.Random, , OpenShare.Shared, Sword)
         Rdat = ""
         FileGet(h, Rdat, Cell_, False)
         Y = Rdat
@@ -244,7 +241,7 @@ Partial Public Class CraftZ
                                 PrintLine(fh, Text_)
                                 FileClose(fh)
                                 Text_ = "textform"
-21:                                 GoTo 2
+                                GoTo 2
 1:                                  If Dir(Text_, vbNormal) = "" Then Text_ = "0"
 2:
                             Else
@@ -268,14 +265,14 @@ Partial Public Class CraftZ
 
                         End If
                     End If
-36:                     V = Text_
+                    V = Text_
                 End If
 5:
             End If
             V = Opt_Cell(V, inf)
             X = X & V
         Next
-56:         X = Cript(CodePass, X, True)
+        X = Cript(CodePass, X, True)
         FilePut(h, X, Cell_)
         FileClose(h)
         Return Cell_
@@ -289,14 +286,14 @@ er:
     Private Function Cript(ByRef pass As String, ByRef test As String, ByRef d As Boolean) As String
         'Криптуем строку по ключу pass
         Dim k As String
-        Dim b, X, r, voln, shift As Int32
+        Dim b, X, r, voln As Int32
         Cript = "" : voln = 1 : b = 1
         If pass = "" Then Return ""
         If d = True Then b = 0
         For X = 1 To Len(test)
             k = Asc(Mid(pass, voln, 1))
             If Len(pass) + 1 = voln Then voln = 1
-            r = Asc(Mid(test, X, 1)) - shift
+            r = Asc(Mid(test, X, 1))
             If r = -1 Then voln = 0
             Cript = Cript & Chr(CLng(k) Xor r)
         Next
