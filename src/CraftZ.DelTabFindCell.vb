@@ -8,7 +8,7 @@ Partial Public Class CraftZ
         'Удаляет строку из таблици                                               ...\BASE\tab_X_#
         'DelTab(NameTab_,Tab_,Cell_,Select_)                                     ByVal NameTab_ As String, ByVal Tab_ As Integer, ByVal Cell_ As Integer, ByVal Select_ As Integer
         On Error GoTo Err_
-        Dim SIZEBASE, SIZETAB, KEY_, _2, _3, b, LogBB, b_, Xx As String
+        Dim CodePass, RowCount, Path, _2, _3, b, LogBB, b_, Xx As String
         Dim Resor, StepP, Cout_, TableID, StepL, X As Integer
         Dim A As Long
         Dim s As String = "error: Ошибка при удалении записи списка !"
@@ -18,13 +18,13 @@ Partial Public Class CraftZ
         'Что бы работало в сетях и безопасное извленечие обекта
         Resor = FreeFile()
         FileOpen(Resor, Resors & "\config.dat", OpenMode.Random, , , 300)
-        SIZEBASE = "" : FileGet(Resor, SIZEBASE, 8, False) : Pcode(SIZEBASE) : SIZEBASE = UTA 'vs B.A.S.E
+        CodePass = "" : FileGet(Resor, CodePass, 8, False) : Pcode(CodePass) : CodePass = UTA
         LogBB = Now   '() << [LOG]
         FilePut(Resor, LogBB, 3)
-        SIZETAB = "" : FileGet(Resor, SIZETAB, 9, False) : Pcode(SIZETAB) : SIZETAB = UTA
+        RowCount = "" : FileGet(Resor, RowCount, 9, False) : Pcode(RowCount) : RowCount = UTA
         FileClose(Resor)
 
-        If CLng(SIZETAB) < Cell_ Then
+        If CLng(RowCount) < Cell_ Then
             'Не действительная запись запись !
             b = "error: Нет такой строки" : FileClose(Resor) : Return b
         End If
@@ -51,7 +51,7 @@ Partial Public Class CraftZ
         FileOpen(Resor, Resors & "\db.dat", OpenMode.Random, , , CInt(Sword))
         _2 = ""
         FileGet(Resor, _2, Cell_)
-        _2 = Cript(SIZEBASE, _2, 0)
+        _2 = Cript(CodePass, _2, 0)
         b_ = _2
         StepP = 1
         _3 = ""
@@ -98,7 +98,7 @@ Partial Public Class CraftZ
         Else : Return "error: Нет многомерного списка используете команду DelCell" : End If
 
         ' Odner Pfad zur Kopie
-        KEY_ = Resors & "\tab_" & TableID & "_" & Cell_
+        Path = Resors & "\tab_" & TableID & "_" & Cell_
         Xx = type_LOG(Xx)
 
         ' A is the new count, written into the record further down.
@@ -107,7 +107,7 @@ Partial Public Class CraftZ
         ' Select_ must lie between 1 and the current count.
         If CInt(Xx) < Select_ Or Select_ = 0 Or CDbl(Xx) = 0 Then b = "error: Такая строка отсутствует" : Return b
         'Что бы работало в сетях и безопасное извленечие обекта
-        FileOpen(Resor, KEY_, OpenMode.Random, , , Cout_)
+        FileOpen(Resor, Path, OpenMode.Random, , , Cout_)
         Xx = Replace(Xx, ",00", "")
         ' Deletion does not keep order. The last entry is copied into slot Select_, then the last
         ' slot is cleared. With a count of 5 and Select_ 2, entry 5 moves to slot 2, slot 5 is
@@ -131,7 +131,7 @@ YYYY:       _2 = ""
         _3 = _2
         StepP = 1
         b_ = ""
-        _3 = Cript(SIZEBASE, _3, 0)
+        _3 = Cript(CodePass, _3, 0)
         'TableID  Tab_ 
         'Разбор однородной и не однородной строки 1
         For X = 1 To 195
@@ -171,7 +171,7 @@ YYYY:       _2 = ""
             '****************
         Next
         '------------------------------------------------------------
-        b_ = Cript(SIZEBASE, b_, 1)
+        b_ = Cript(CodePass, b_, 1)
         FilePut(Resor, b_, Cell_)
 
         '**
@@ -194,8 +194,8 @@ Err_:   FileClose(Resor)
         '..\Sistem\db.dat
         'FindCell(Nametab,tab_,find,step)                              NameTab_ As String,ByVal Tab_ As Integer,ByVal Find As String, Optional Step_ As Integer=0 
         On Error GoTo Err_
-        Dim SIZEBASE, SIZETAB, _1, _2 As String
-        Dim i, i2, Resor, TableID, X, Y, KEY_, Cell_ As Integer
+        Dim CodePass, RowCount, _1, _2 As String
+        Dim i, i2, Resor, TableID, X, Y, Pos, Cell_ As Integer
         ' Find is ByRef, so the caller's variable is lowercased as well.
         Find = StrConv(Find, vbLowerCase)
         'CHEK-FILE C.A.P.W
@@ -204,17 +204,17 @@ Err_:   FileClose(Resor)
         If Dir$(Resors & "\config.dat") = "" And Hex(Asc(Mid$(Test_, 1, 1)) + Asc(Mid$(Test_, 3, 1)) + Asc(Mid$(Test_, 5, 1))) = 128 Then Return -1 'Обработка ошибок в своем проге
 
         '--------------------------------------------------------
-        SIZETAB = ""
+        RowCount = ""
         '------------------------------------------------------------------------------------------------------------------
 
         Resor = FreeFile()
         FileOpen(Resor, Resors & "\config.dat", OpenMode.Random, , , 300)
         FilePut(Resor, CStr(Now), 4) '() << [LOG]
-        SIZEBASE = "" : FileGet(Resor, SIZEBASE, 8, False) : Pcode(SIZEBASE) : SIZEBASE = UTA 'vs B.A.S.E
-        FileGet(Resor, SIZETAB, 9, False) : Pcode(SIZETAB) : SIZETAB = UTA
+        CodePass = "" : FileGet(Resor, CodePass, 8, False) : Pcode(CodePass) : CodePass = UTA
+        FileGet(Resor, RowCount, 9, False) : Pcode(RowCount) : RowCount = UTA
         FileClose(Resor)
 
-        If CInt(SIZETAB) < Cell_ Then Return -1 'Нет строки 
+        If CInt(RowCount) < Cell_ Then Return -1 'Нет строки 
 
         'Точки входа ТАБЛИЦЫ
         'Find
@@ -244,10 +244,10 @@ Err_:   FileClose(Resor)
             FileGet(Resor, _1, i)
             ' The first empty record ends the scan with 0.
             If _1 = "" Then Y = "0" : Exit Do
-            _1 = Cript(SIZEBASE, _1, 0)
+            _1 = Cript(CodePass, _1, 0)
             i2 = 0
-            KEY_ = 1
-            ' KEY_ becomes 1 plus the widths of the columns before TableID. With lng, bol ahead of
+            Pos = 1
+            ' Pos becomes 1 plus the widths of the columns before TableID. With lng, bol ahead of
             ' column 3, it is 1+8+1 = 10.
             While True
                 i2 = i2 + 1
@@ -266,11 +266,11 @@ Err_:   FileClose(Resor)
                 Else
                     _2 = CInt(_2)
                 End If
-                KEY_ = KEY_ + CInt(_2)
+                Pos = Pos + CInt(_2)
             End While
             ' The slice width is read as a number from the column type, which the checks above
             ' ensure is numeric.
-            _1 = RTrim(Mid$(_1, KEY_, CInt(Tabel_(i2, 2))))
+            _1 = RTrim(Mid$(_1, Pos, CInt(Tabel_(i2, 2))))
             If InStr(StrConv(_1, vbLowerCase), Find) = 0 Then Continue Do
             Y = i
             Exit Do
@@ -284,14 +284,14 @@ Err_:   FileClose(Resor)
 
     ''' <summary>
     ''' Like FindCell, but the trimmed field must equal Find exactly, ignoring case. The scan stops
-    ''' after record SIZETAB, not at an empty record.
+    ''' after the last row counted in record 9, not at an empty record.
     ''' </summary>
     Public Function FindCellIT(ByRef NameTab_ As String, ByRef Tab_ As Integer, ByRef Find As String, Optional ByVal Step_ As Integer = 0) As Integer
         '..\Sistem\db.dat
         'FindCell(Nametab,tab_,find,step)                              NameTab_ As String,ByVal Tab_ As Integer,ByVal Find As String, Optional Step_ As Integer=0 
         On Error GoTo Err_
-        Dim SIZEBASE, SIZETAB, _1, _2 As String
-        Dim i, i2, Resor, TableID, i3, X, Y, KEY_, Cell_ As Integer
+        Dim CodePass, RowCount, _1, _2 As String
+        Dim i, i2, Resor, TableID, i3, X, Y, Pos, Cell_ As Integer
         Find = StrConv(Find, vbLowerCase)
         'CHEK-FILE C.A.P.W
         If Resors = "#not#" Or Resors = "" Then Return -1 'error В своем проге
@@ -301,11 +301,11 @@ Err_:   FileClose(Resor)
         Resor = FreeFile()
         FileOpen(Resor, Resors & "\config.dat", OpenMode.Random, , , 300)
         FilePut(Resor, CStr(Now), 4) '() << [LOG]
-        SIZEBASE = "" : FileGet(Resor, SIZEBASE, 8, False) : Pcode(SIZEBASE) : SIZEBASE = UTA 'vs B.A.S.E
-        SIZETAB = "" : FileGet(Resor, SIZETAB, 9, False) : Pcode(SIZETAB) : SIZETAB = UTA
+        CodePass = "" : FileGet(Resor, CodePass, 8, False) : Pcode(CodePass) : CodePass = UTA
+        RowCount = "" : FileGet(Resor, RowCount, 9, False) : Pcode(RowCount) : RowCount = UTA
         FileClose(Resor)
 
-        If CInt(SIZETAB) < Cell_ Then Return -1 'Нет строки 
+        If CInt(RowCount) < Cell_ Then Return -1 'Нет строки 
 
         'Точки входа ТАБЛИЦЫ
         'Find
@@ -327,9 +327,9 @@ Err_:   FileClose(Resor)
         If Dir$(Resors & "\db.dat") = "" Then Return -1      'en              db_A_B
         FileOpen(Resor, Resors & "\db.dat", OpenMode.Random, , , CInt(Sword))
         i = Step_
-        ' i3 is one past the last record. With SIZETAB 40, records Step_+1 to 40 are checked, and
+        ' i3 is one past the last record. With RowCount 40, records Step_+1 to 40 are checked, and
         ' 0 is returned when none of them match.
-        i3 = CInt(SIZETAB)
+        i3 = CInt(RowCount)
         i3 = i3 + 1
         Do
             i = i + 1
@@ -337,9 +337,9 @@ Err_:   FileClose(Resor)
             _1 = ""
             FileGet(Resor, _1, i)
             '-------------
-            _1 = Cript(SIZEBASE, _1, 0)
+            _1 = Cript(CodePass, _1, 0)
             i2 = 0
-            KEY_ = 1
+            Pos = 1
             While True
                 i2 = i2 + 1
                 If i2 = TableID Or TableID = 0 Then Exit While
@@ -357,12 +357,12 @@ Err_:   FileClose(Resor)
                 Else
                     _2 = CInt(_2)
                 End If
-                KEY_ = KEY_ + CInt(_2)
+                Pos = Pos + CInt(_2)
             End While
-            _1 = RTrim(Mid$(_1, KEY_, CInt(Tabel_(i2, 2))))
+            _1 = RTrim(Mid$(_1, Pos, CInt(Tabel_(i2, 2))))
             _1 = StrConv(_1, vbLowerCase)
             '---------------
-            SIZETAB = 0
+            RowCount = 0
             If _1 = Find Then Y = i : Exit Do
         Loop
         FileClose(Resor)
