@@ -6,12 +6,12 @@ Partial Public Class CraftZ
     ''' table is unknown, the type is unsupported, or any error occurs.
     ''' </summary>
     Public Function FindTab(ByRef NameTab_ As String, ByRef Tab_ As Integer, ByRef Cell_ As Integer, ByRef Find As String, Optional ByVal Step_ As Integer = 0) As Integer
-        Dim Stp, x As Integer, Size_Cell As Integer, Len As String
+        Dim Stp, x As Integer, Size_Cell As Integer, Tag_ As String
         Dim CH_ As Integer, FileNum_Resors As Integer, NumTab_ As Integer
         Dim STP_Bin As Integer, r_key As String, Ra As Integer
-        Dim Cash_ As String, Recving_Data As String, Num_cell As String, x_read As Integer
+        Dim Cash_ As String, RowCount As String, Num_cell As String, x_read As Integer
 
-        Len = ""
+        Tag_ = ""
         On Error GoTo Err_12
         ' Find is passed ByRef, so the caller's variable is lowercased as well.
         Find = StrConv(Find, VbStrConv.Lowercase)
@@ -28,13 +28,13 @@ Partial Public Class CraftZ
         ' The decoded value is read from UTA right after each Pcode call, so r_key has to be
         ' copied before the second call reuses UTA.
         FileGet(FileNum_Resors, r_key, 8) : Call Pcode(r_key) : r_key = UTA
-        Recving_Data = ""
-        FileGet(FileNum_Resors, Recving_Data, 9) : Call Pcode(Recving_Data) : Recving_Data = UTA
+        RowCount = ""
+        FileGet(FileNum_Resors, RowCount, 9) : Call Pcode(RowCount) : RowCount = UTA
         FileClose(FileNum_Resors)
 
         ' A non-numeric value in record 9 makes CInt throw, and the search returns -1 through
         ' Err_12.
-        If CInt(Recving_Data) < Cell_ Then GoTo 38 'Если версия клиента меньше запрашиваемой ячейки, то ячейка секретная
+        If CInt(RowCount) < Cell_ Then GoTo 38 'Нет строки
         If NameTab_ <> "" Then
             ' At most 195 table slots are scanned, and an empty name ends the list with -1. A name
             ' not found in 195 slots leaves NumTab_ at 0.
@@ -88,7 +88,7 @@ Partial Public Class CraftZ
         ' 26.
         For x = 1 To NumTab_
             If Tabel_(x, 1) = "" Then
-                Len = "0"
+                Tag_ = "0"
                 Exit For
             End If
             If Tabel_(x, 2) = "cur" Then
@@ -112,27 +112,27 @@ Partial Public Class CraftZ
                 ' and the result is -1.
                 STP_Bin = Tabel_(x, 2)
             End If
-            Len = Mid(Num_cell, x_read, STP_Bin)
+            Tag_ = Mid(Num_cell, x_read, STP_Bin)
             x_read = STP_Bin + x_read
         Next
         FileClose(FileNum_Resors)
         If Tabel_(NumTab_, 2) = "label" Or Tabel_(NumTab_, 2) = "num" Or Tabel_(NumTab_, 2) = "text" Or Tabel_(NumTab_, 2) = "memo" Then
-            If Len = "" Then
-                Len = "0"
-            Else : If Asc(Left(Len, 1)) = 17 Then Len = Replace(Len, Chr(17), "")
+            If Tag_ = "" Then
+                Tag_ = "0"
+            Else : If Asc(Left(Tag_, 1)) = 17 Then Tag_ = Replace(Tag_, Chr(17), "")
             End If
-            Len = RTrim(Len)
+            Tag_ = RTrim(Tag_)
         Else
             CH_ = 0
             GoTo 0
         End If
-        ' Len - Тег ячейки(указатель строки)
+        ' Tag_ - Тег ячейки(указатель строки)
         ' =================================================================
 
-        If Asc(Left(Len, 1)) = 17 Then Len = Replace(Len, Chr(17), "")
+        If Asc(Left(Tag_, 1)) = 17 Then Tag_ = Replace(Tag_, Chr(17), "")
         ' The tag is the number of records to scan in the cell file. A non-numeric tag raises an
         ' error and the result is -1.
-        CH_ = RTrim(Len) ' На сколько строка больше    161
+        CH_ = RTrim(Tag_) ' На сколько строка больше    161
 
         ' Records are read from the file tab_<table>_<cell>, each Size_Cell long.
         If CH_ = -1 Then CH_ = 0
@@ -168,12 +168,12 @@ Err_12:
     ''' equals Find. A missing cell file gives 0 instead of an error.
     ''' </summary>
     Public Function FindTabIT(ByRef NameTab_ As String, ByRef Tab_ As Integer, ByRef Cell_ As Integer, ByRef Find As String, Optional ByVal Step_ As Integer = 0) As Integer
-        Dim Stp, x As Integer, Size_Cell As Integer, Len As String
+        Dim Stp, x As Integer, Size_Cell As Integer, Tag_ As String
         Dim CH_ As Integer, FileNum_Resors As Integer, NumTab_ As String
         Dim STP_Bin As Integer, r_key As String, Res_chr As String
-        Dim Cash_ As String, Recving_Data As String, Num_cell As String, x_read As Integer
+        Dim Cash_ As String, RowCount As String, Num_cell As String, x_read As Integer
 
-        Len = ""
+        Tag_ = ""
         On Error GoTo Err_12
         Find = StrConv(Find, VbStrConv.Lowercase)
 
@@ -186,11 +186,11 @@ Err_12:
         FilePut(FileNum_Resors, CStr(Now()), 4)
         r_key = ""
         FileGet(FileNum_Resors, r_key, 8) : Call Pcode(r_key) : r_key = UTA
-        Recving_Data = ""
-        FileGet(FileNum_Resors, Recving_Data, 9) : Call Pcode(Recving_Data) : Recving_Data = UTA
+        RowCount = ""
+        FileGet(FileNum_Resors, RowCount, 9) : Call Pcode(RowCount) : RowCount = UTA
         FileClose(FileNum_Resors)
 
-        If CInt(Recving_Data) < Cell_ Then GoTo 38 'Если версия клиента меньше запрашиваемой ячейки, то ячейка секретная
+        If CInt(RowCount) < Cell_ Then GoTo 38 'Нет строки
         NumTab_ = 0
         ' In FindTabIT, NumTab_ is a String, so the table number goes into the file name as text,
         ' giving for example tab_3_5.
@@ -239,7 +239,7 @@ Err_12:
         End If
         For x = 1 To NumTab_
             If Tabel_(x, 1) = "" Then
-                Len = "0"
+                Tag_ = "0"
                 Exit For
             End If
             If Tabel_(x, 2) = "cur" Then
@@ -261,25 +261,25 @@ Err_12:
             Else
                 STP_Bin = Tabel_(x, 2)
             End If
-            Len = Mid(Num_cell, x_read, STP_Bin)
+            Tag_ = Mid(Num_cell, x_read, STP_Bin)
             x_read = STP_Bin + x_read
         Next
         FileClose(FileNum_Resors)
         If Tabel_(NumTab_, 2) = "label" Or Tabel_(NumTab_, 2) = "num" Or Tabel_(NumTab_, 2) = "text" Or Tabel_(NumTab_, 2) = "memo" Then
-            If Len = "" Then
-                Len = "0"
-            Else : If Asc(Left(Len, 1)) = 17 Then Len = Replace(Len, Chr(17), "")
+            If Tag_ = "" Then
+                Tag_ = "0"
+            Else : If Asc(Left(Tag_, 1)) = 17 Then Tag_ = Replace(Tag_, Chr(17), "")
             End If
-            Len = RTrim(Len)
+            Tag_ = RTrim(Tag_)
         Else
             CH_ = 0
             GoTo 0
         End If
-        ' Len - Тег ячейки(указатель строки)
+        ' Tag_ - Тег ячейки(указатель строки)
         ' =================================================================
 
-        If Asc(Left(Len, 1)) = 17 Then Len = Replace(Len, Chr(17), "")
-        CH_ = RTrim(Len) ' На сколько строка больше    161
+        If Asc(Left(Tag_, 1)) = 17 Then Tag_ = Replace(Tag_, Chr(17), "")
+        CH_ = RTrim(Tag_) ' На сколько строка больше    161
 
         If CH_ = -1 Then CH_ = 0
 
