@@ -27,7 +27,7 @@ Partial Public Class CraftZ
             NewStr = ""
             Status_0 = 0
             'вернем значение по умолчанию
-            Sword = 5
+            RowLength = 5
 
             'принудительно закроем все открытые файлы освободив переменные
 
@@ -133,7 +133,7 @@ Partial Public Class CraftZ
                 Tabel_(Temp_Line, 1) = line_2
                 Tabel_(Temp_Line, 2) = TypeData
 
-                Sword += CInt(TypeDatas)
+                RowLength += CInt(TypeDatas)
 
             Next
 
@@ -423,7 +423,7 @@ L0:
 
 
             'пометка удаления
-            FileOpen(FileSystem_w, Resors & "" & "\db.dat", OpenMode.Random, OpenAccess.Default, OpenShare.Default, CInt(Sword))
+            FileOpen(FileSystem_w, Resors & "" & "\db.dat", OpenMode.Random, OpenAccess.Default, OpenShare.Default, RowLength)
 
             'если строка пробег соответствует строк ах или это крайняя строка
 

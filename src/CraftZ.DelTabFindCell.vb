@@ -48,7 +48,7 @@ Partial Public Class CraftZ
             Exit Function
         End If
 
-        FileOpen(Resor, Resors & "\db.dat", OpenMode.Random, , , CInt(Sword))
+        FileOpen(Resor, Resors & "\db.dat", OpenMode.Random, , , RowLength)
         _2 = ""
         FileGet(Resor, _2, Cell_)
         _2 = Cript(CodePass, _2, 0)
@@ -126,7 +126,7 @@ YYYY:       _2 = ""
         FileClose(Resor)
         '---------------------------------------------------------------------------------------
         s = "error: Стандарная функция edti работает некоректо"
-        FileOpen(Resor, Resors & "\db.dat", OpenMode.Random, , , CInt(Sword))
+        FileOpen(Resor, Resors & "\db.dat", OpenMode.Random, , , RowLength)
         FileGet(Resor, _2, Cell_)
         _3 = _2
         StepP = 1
@@ -236,7 +236,7 @@ Err_:   FileClose(Resor)
         If Tabel_(TableID, 2) = "cur" Or Tabel_(TableID, 2) = "lng" Or Tabel_(TableID, 2) = "bol" Or Tabel_(TableID, 2) = "fl" Or Tabel_(TableID, 2) = "fil" Then Return -1 ' Это Линейный тип
         If Tabel_(TableID, 2) = "memo" Or Tabel_(TableID, 2) = "text" Or Tabel_(TableID, 2) = "num" Or Tabel_(TableID, 2) = "label" Then Return -1 ' Это многомерный список
         If Dir$(Resors & "\db.dat") = "" Then Return -1      'en              db_A_B
-        FileOpen(Resor, Resors & "\db.dat", OpenMode.Random, , , CInt(Sword))
+        FileOpen(Resor, Resors & "\db.dat", OpenMode.Random, , , RowLength)
         i = Step_
         Do
             i = i + 1
@@ -325,7 +325,7 @@ Err_:   FileClose(Resor)
         If Tabel_(TableID, 2) = "cur" Or Tabel_(TableID, 2) = "lng" Or Tabel_(TableID, 2) = "bol" Or Tabel_(TableID, 2) = "fl" Or Tabel_(TableID, 2) = "fil" Then Return -1 ' Это Линейный тип
         If Tabel_(TableID, 2) = "memo" Or Tabel_(TableID, 2) = "text" Or Tabel_(TableID, 2) = "num" Or Tabel_(TableID, 2) = "label" Then Return -1 ' Это многомерный список
         If Dir$(Resors & "\db.dat") = "" Then Return -1      'en              db_A_B
-        FileOpen(Resor, Resors & "\db.dat", OpenMode.Random, , , CInt(Sword))
+        FileOpen(Resor, Resors & "\db.dat", OpenMode.Random, , , RowLength)
         i = Step_
         ' i3 is one past the last record. With RowCount 40, records Step_+1 to 40 are checked, and
         ' 0 is returned when none of them match.

@@ -42,7 +42,7 @@ Partial Public Class CraftZ
         If CType(pcod, Integer) < Cell_ Or Cell_ = 0 Then
             FileClose(nxs)
             Dim tel As String
-            FileOpen(nxs, Resors & "\db.dat", OpenMode.Random, , , CInt(Sword))
+            FileOpen(nxs, Resors & "\db.dat", OpenMode.Random, , , RowLength)
             pcod = CInt(pcod) + 1
             tel = ""
             ' The blank row is one Opt_Cell-padded field per column, stopping at the first column
@@ -101,7 +101,7 @@ Partial Public Class CraftZ
         Errorlog = "error: Стандарная функция edit работает не верно"
 
         FileClose(nxs)
-        FileOpen(nxs, Resors & "\db.dat", OpenMode.Random, , , CInt(Sword))
+        FileOpen(nxs, Resors & "\db.dat", OpenMode.Random, , , RowLength)
         Text_Tab = ""
         FileGet(nxs, Text_Tab, Cell_)
         Content = Text_Tab
@@ -251,7 +251,7 @@ flag1:  FileClose(nxs)
         End If
         If Cell_ = 0 Then Otvet = "error: Нет такой строки !" : Return Otvet
 
-        FileOpen(nxs, Resors & "\db.dat", OpenMode.Random, , , CInt(Sword))
+        FileOpen(nxs, Resors & "\db.dat", OpenMode.Random, , , RowLength)
         read_content = ""
         FileGet(nxs, read_content, Cell_)
         read_content = Cript(pas, read_content, False)

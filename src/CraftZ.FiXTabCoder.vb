@@ -61,7 +61,7 @@ Readie:
             FiXTab = CInt("0") : Exit Function
         End If
 
-        FileOpen(f_file, Resors & "\db.dat", OpenMode.Random, , , CInt(Sword))
+        FileOpen(f_file, Resors & "\db.dat", OpenMode.Random, , , RowLength)
         Dim record_An As String = ""
         FileGet(f_file, record_An, Cell_)
         record_An = Cript(code_, record_An, False)
@@ -143,7 +143,7 @@ Error_:
         Return exp_file
     End Function
 #End Region
-    Private Sub Marine()
+    Private Sub LoadKeyS()
         If air = 1 Then
             KeyS(0) = "@" : KeyS(1) = "$" : KeyS(2) = "%" : KeyS(3) = "^" : KeyS(4) = "5" : KeyS(5) = "*" : KeyS(6) = "(" : KeyS(7) = ")" : KeyS(8) = "9" : KeyS(9) = "0" : Exit Sub
         ElseIf air = 2 Then
@@ -235,7 +235,7 @@ Error_:
         cp = Int(Rnd() * 9) + 0
         air = Int(Rnd() * 12) + 1
         Sis = Choose(air, "*", "+", "/", "0", "!", "=", "&", "#", "Q", "L", "_", "@", "z", "x", "y", "E", "e", "T", "t", "u")
-        Marine()
+        LoadKeyS()
         For ml_z = 1 To Len(Ily_Val_)
             kay_value = Asc(Mid(Ily_Val_, ml_z, 1))
             palto = CInt(kay_value)
@@ -324,7 +324,7 @@ ONE:
             Charm_ = CInt(Mid((Ily_Val_), Len(Ily_Val_) - 1, 1))
             For mar = 1 To 20
                 red_ = Choose(mar, "*", "+", "/", "0", "!", "=", "&", "#", "Q", "L", "_", "@", "z", "x", "y", "E", "e", "T", "t", "u")
-                If red_ = MARFA Then air = mar : Marine() : Exit For
+                If red_ = MARFA Then air = mar : LoadKeyS() : Exit For
             Next mar
             '-----/////////////////////// сортировка мусорных символов ///////////////////////
             Triplex()

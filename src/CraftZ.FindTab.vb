@@ -71,10 +71,10 @@ Partial Public Class CraftZ
         x_read = 0
         CH_ = 0
 
-        FileOpen(FileNum_Resors, Resors + "\db.dat", OpenMode.Random, , , Sword)
+        FileOpen(FileNum_Resors, Resors + "\db.dat", OpenMode.Random, , , RowLength)
 
         Cash_ = ""
-        ' Cell_ is the record number of the tag in db.dat, and records are Sword long.
+        ' Cell_ is the record number of the tag in db.dat, and records are RowLength long.
         FileGet(FileNum_Resors, Cash_, Cell_)  ' ========== Чтение тега ==================
         Cash_ = Me.Cript(r_key, Cash_, False)
         Num_cell = Cash_
@@ -227,7 +227,7 @@ Err_12:
         x_read = 0
         CH_ = 0
 
-        FileOpen(FileNum_Resors, Resors + "\db.dat", OpenMode.Random, , , Sword)
+        FileOpen(FileNum_Resors, Resors + "\db.dat", OpenMode.Random, , , RowLength)
 
         Cash_ = ""
         FileGet(FileNum_Resors, Cash_, Cell_)  ' ========== Чтение тега ==================

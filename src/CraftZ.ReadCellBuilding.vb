@@ -72,7 +72,7 @@ Partial Public Class CraftZ
             ReadCell = qqqtempy
             Exit Function
         End If
-        FileOpen(qqq, Resors & "\db.dat", OpenMode.Random, RecordLength:=CInt(Sword))
+        FileOpen(qqq, Resors & "\db.dat", OpenMode.Random, RecordLength:=RowLength)
         vvvv1 = ""
         FileGet(qqq, vvvv1, Cell_)
         vvvv1 = Cript(vvvv4, vvvv1, False)

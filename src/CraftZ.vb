@@ -16,7 +16,7 @@ Partial Public Class CraftZ
     Dim Test_ As String
     ' Таблица таблиц
     Dim Tabel_(197, 2) As String
-    Dim Sword As String
+    Dim RowLength As Integer
     'Обьявляем переменные
     Dim MITAKE_DIM As Boolean
     Dim Cross_line As Boolean = True
@@ -134,7 +134,7 @@ Partial Public Class CraftZ
             Scode(Cell_)
             FilePut(h, UTA, 9, False)
             FileClose(h)
-            FileOpen(h, Resors & "\db.dat", OpenMode.Random, , OpenShare.Shared, Sword)
+            FileOpen(h, Resors & "\db.dat", OpenMode.Random, , OpenShare.Shared, RowLength)
             'Создаем новую строку
             Z = ""
             For dd = 1 To 195
@@ -176,7 +176,7 @@ Partial Public Class CraftZ
             End If
         End If
 
-        FileOpen(h, Resors & "\db.dat", OpenMode.Random, , OpenShare.Shared, Sword)
+        FileOpen(h, Resors & "\db.dat", OpenMode.Random, , OpenShare.Shared, RowLength)
         Rdat = ""
         FileGet(h, Rdat, Cell_, False)
         Y = Rdat
