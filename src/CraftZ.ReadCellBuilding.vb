@@ -142,56 +142,56 @@ L1:
         ReadCell = qqqtempy
     End Function
     Public Function NewPass(ByRef Login_ As String, ByRef Pass_ As String, ByRef NewLogin_ As String, ByRef NewPass_ As String) As String
-        Dim qqq As Integer
-        Dim vvvk As String
-        Dim pass21 As Long
+        Dim FileNum As Integer
+        Dim LoginCode As String
+        Dim Passed As Long
         Dim org As Integer
-        Dim apass As String
-        Dim qqvv As String
-        Dim qqvvv As String
-        qqvv = "error: Критическая ошибка !"
-        qqvvv = ""
-        pass21 = 1
-        apass = ""
+        Dim CheckCode As String
+        Dim Result As String
+        Dim Record As String
+        Result = "error: Критическая ошибка !"
+        Record = ""
+        Passed = 1
+        CheckCode = ""
         On Error GoTo L0
         If Resors = "#not#" Or Resors = "" Then
             NewPass = "error: База данных не загружена !"
             Exit Function
         End If
-        vvvk = MD0(Mid$(Login_, 1, 15) & "" & Mid$(Pass_, 1, 15))
-        qqq = FreeFile()
-        FileOpen(qqq, Resors & "\config.dat", OpenMode.Random, RecordLength:=300)
-        FileGet(qqq, qqvvv, 6)
-        If vvvk = qqvvv Then
-            pass21 = pass21 + 1
-            FileGet(qqq, qqvvv, 8)
+        LoginCode = MD0(Mid$(Login_, 1, 15) & "" & Mid$(Pass_, 1, 15))
+        FileNum = FreeFile()
+        FileOpen(FileNum, Resors & "\config.dat", OpenMode.Random, RecordLength:=300)
+        FileGet(FileNum, Record, 6)
+        If LoginCode = Record Then
+            Passed = Passed + 1
+            FileGet(FileNum, Record, 8)
         End If
         For org = 1 To 30
-            apass = apass & Mid(Hex(CInt(Asc(Mid(vvvk, org, 1))) Xor CInt(Asc(Mid(qqvvv, org, 1)))), 1, 1)
+            CheckCode = CheckCode & Mid(Hex(Asc(Mid(LoginCode, org, 1)) Xor Asc(Mid(Record, org, 1))), 1, 1)
         Next
-        FileGet(qqq, qqvvv, 7)
-        If apass = qqvvv Then
-            pass21 = pass21 + 1
+        FileGet(FileNum, Record, 7)
+        If CheckCode = Record Then
+            Passed = Passed + 1
         End If
-        If pass21 = 3 Then
-            vvvk = MD0(Mid$(NewLogin_, 1, 15) & "" & Mid$(NewPass_, 1, 15))
-            FileGet(qqq, qqvvv, 8)
-            apass = ""
+        If Passed = 3 Then
+            LoginCode = MD0(Mid$(NewLogin_, 1, 15) & "" & Mid$(NewPass_, 1, 15))
+            FileGet(FileNum, Record, 8)
+            CheckCode = ""
             For org = 1 To 30
-                apass = apass & Mid(Hex(Asc(Mid$(vvvk, org, 1)) Xor Asc(Mid$(qqvvv, org, 1))), 1, 1)
+                CheckCode = CheckCode & Mid(Hex(Asc(Mid$(LoginCode, org, 1)) Xor Asc(Mid$(Record, org, 1))), 1, 1)
             Next
-            FilePut(qqq, vvvk, 6)
-            FilePut(qqq, apass, 7)
-            FileClose(qqq)
+            FilePut(FileNum, LoginCode, 6)
+            FilePut(FileNum, CheckCode, 7)
+            FileClose(FileNum)
             NewPass = "ok"
             Exit Function
         Else
-            qqvv = "error: Неверный логин или пароль"
+            Result = "error: Неверный логин или пароль"
         End If
 L0:
-        If msg = True Then MsgBox(qqvv, MsgBoxStyle.Critical, "Ошибка")
-        FileClose(qqq)
-        NewPass = qqvv
+        If msg = True Then MsgBox(Result, MsgBoxStyle.Critical, "Ошибка")
+        FileClose(FileNum)
+        NewPass = Result
         Exit Function
     End Function
     ''' <remarks>Cоздания базы 4 параметра 1 Папка размещения базы 2 Файл declaration 3 Логин 4 Пароль</remarks>
