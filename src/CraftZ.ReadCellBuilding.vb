@@ -1,19 +1,18 @@
 Partial Public Class CraftZ
     Public Function ReadCell(ByRef NameTab_ As String, ByRef Tab_ As Integer, ByRef Cell_ As Integer) As String
         Dim org As Integer
-        Dim vvvv1 As String
-        Dim vvvv4 As String
+        Dim Row_ As String
+        Dim CodePass As String
         Dim qqq As Integer
-        Dim layerFilek As String
+        Dim FilePath As String
         Dim qqqcell As Integer
         Dim qqqtempy As String
-        Dim readed As String
-        Dim qqqtempy5 As String
+        Dim Field_ As String
         Dim MassTab As Integer
-        Dim qqqcount As String = ""
+        Dim RowCount As String = ""
         On Error GoTo L1
-        qqqtempy5 = ""
-        Dim fle5 As Integer
+        Field_ = ""
+        Dim Pos As Integer
         If Resors = "#not#" Or Resors = "" Then
             qqqtempy = "error: База данных не загружена !"
             ReadCell = qqqtempy
@@ -28,16 +27,16 @@ Partial Public Class CraftZ
         End If
         qqq = FreeFile()
         FileOpen(qqq, Resors & "\config.dat", OpenMode.Random, RecordLength:=300)
-        vvvv4 = ""
-        FileGet(qqq, vvvv4, 8)
-        Call Pcode(vvvv4)
-        vvvv4 = UTA
+        CodePass = ""
+        FileGet(qqq, CodePass, 8)
+        Call Pcode(CodePass)
+        CodePass = UTA
         FilePut(qqq, CStr(Now()), 4)
-        FileGet(qqq, qqqcount, 9)
-        Call Pcode(qqqcount)
-        qqqcount = UTA
+        FileGet(qqq, RowCount, 9)
+        Call Pcode(RowCount)
+        RowCount = UTA
         FileClose(qqq)
-        If CInt(qqqcount) < Cell_ Then
+        If CInt(RowCount) < Cell_ Then
             qqqtempy = "error: Нет такой строки"
             ReadCell = qqqtempy
             FileClose(qqq)
@@ -73,12 +72,11 @@ Partial Public Class CraftZ
             Exit Function
         End If
         FileOpen(qqq, Resors & "\db.dat", OpenMode.Random, RecordLength:=RowLength)
-        vvvv1 = ""
-        FileGet(qqq, vvvv1, Cell_)
-        vvvv1 = Cript(vvvv4, vvvv1, False)
-        readed = vvvv1
-        fle5 = 1
-        If readed = "" Then
+        Row_ = ""
+        FileGet(qqq, Row_, Cell_)
+        Row_ = Cript(CodePass, Row_, False)
+        Pos = 1
+        If Row_ = "" Then
             qqqtempy = "error: Строка пуста !"
             ReadCell = qqqtempy
             FileClose(qqq)
@@ -86,7 +84,7 @@ Partial Public Class CraftZ
         End If
         For org = 1 To MassTab
             If Tabel_(org, 1) = "" Then
-                qqqtempy5 = "#error#"
+                Field_ = "#error#"
                 Exit For
             End If
             If Tabel_(org, 2) = "cur" Then
@@ -108,8 +106,8 @@ Partial Public Class CraftZ
             Else
                 qqqcell = CInt(Tabel_(org, 2))
             End If
-            qqqtempy5 = Mid(readed, fle5, qqqcell)
-            fle5 = fle5 + qqqcell
+            Field_ = Mid(Row_, Pos, qqqcell)
+            Pos = Pos + qqqcell
         Next
         FileClose(qqq)
         If Tabel_(MassTab, 2) = "label" Or Tabel_(MassTab, 2) = "num" Or Tabel_(MassTab, 2) = "text" Or Tabel_(MassTab, 2) = "memo" Then
@@ -117,14 +115,14 @@ Partial Public Class CraftZ
             Exit Function
         End If
         If Tabel_(MassTab, 2) = "fl" Or Tabel_(MassTab, 2) = "fil" Then
-            layerFilek = Resors & "\fil_" & MassTab & "_" & Cell_
-            If qqqtempy5 = "" Then
-            ElseIf qqqtempy5 = "copyform" Then
-                ReadCell = layerFilek
+            FilePath = Resors & "\fil_" & MassTab & "_" & Cell_
+            If Field_ = "" Then
+            ElseIf Field_ = "copyform" Then
+                ReadCell = FilePath
                 FileClose(qqq)
                 Exit Function
-            ElseIf Dir$(layerFilek) <> "" Then
-                FileOpen(qqq, layerFilek, OpenMode.Input)
+            ElseIf Dir$(FilePath) <> "" Then
+                FileOpen(qqq, FilePath, OpenMode.Input)
                 ReadCell = InputString(qqq, CInt(LOF(qqq)))
                 FileClose(qqq)
                 Exit Function
@@ -132,9 +130,9 @@ Partial Public Class CraftZ
             ReadCell = "error: Файл отсутствует"
             Exit Function
         End If
-        qqqtempy5 = Replace(qqqtempy5, Chr(18), "")
-        qqqtempy5 = Replace(qqqtempy5, Chr(17), "")
-        ReadCell = RTrim(qqqtempy5)
+        Field_ = Replace(Field_, Chr(18), "")
+        Field_ = Replace(Field_, Chr(17), "")
+        ReadCell = RTrim(Field_)
         Exit Function
 L1:
         FileClose(qqq)
