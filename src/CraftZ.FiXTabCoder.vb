@@ -58,7 +58,7 @@ Readie:
 
 10:
         If Cell_ = 0 Then
-            FiXTab = CInt("0") : Exit Function
+            FiXTab = 0 : Exit Function
         End If
 
         FileOpen(f_file, Resors & "\db.dat", OpenMode.Random, , , RowLength)
@@ -68,7 +68,7 @@ Readie:
         Dim record_memo_ As String = record_An
         number_N = 1
         If record_memo_ = "" Then
-            FiXTab = CInt("0") : FileClose(f_file) : Exit Function
+            FiXTab = 0 : FileClose(f_file) : Exit Function
         End If
         For X = 1 To Tag_N
             If Tabel_(X, 1) = "" Then conv_memo_ = "0" : Exit For

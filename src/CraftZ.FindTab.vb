@@ -54,14 +54,14 @@ Partial Public Class CraftZ
 
         If Dir(Resors + "\db.dat") = "" Then GoTo 38
 
-        ' These types cannot be searched. The string "-1" converts to the Integer -1.
-        If Tabel_(NumTab_, 2) = "cur" Or Tabel_(NumTab_, 2) = "lng" Or Tabel_(NumTab_, 2) = "bol" Or Tabel_(NumTab_, 2) = "fl" Or Tabel_(NumTab_, 2) = "fil" Then FindTab = "-1" : Exit Function
+        ' These types cannot be searched.
+        If Tabel_(NumTab_, 2) = "cur" Or Tabel_(NumTab_, 2) = "lng" Or Tabel_(NumTab_, 2) = "bol" Or Tabel_(NumTab_, 2) = "fl" Or Tabel_(NumTab_, 2) = "fil" Then FindTab = -1 : Exit Function
         If Tabel_(NumTab_, 2) = "memo" Then
             Size_Cell = 1010          'Вычисление размера ячейки в универсальном блоке . В ячейке есть содержание + блок, в котором идет обращение к конкретной ячейке из кластера
         ElseIf Tabel_(NumTab_, 2) = "text" Then
             Size_Cell = 310
         ElseIf Tabel_(NumTab_, 2) = "num" Then
-            Size_Cell = 17 + 1
+            Size_Cell = 18
         ElseIf Tabel_(NumTab_, 2) = "label" Then
             Size_Cell = 110
         Else : FindTab = -1 : Exit Function
@@ -160,7 +160,7 @@ Partial Public Class CraftZ
 
 Err_12:
         FileClose(FileNum_Resors)
-        FindTab = "-1"
+        FindTab = -1
     End Function
 
     ''' <summary>
@@ -217,7 +217,7 @@ Err_12:
         ElseIf Tabel_(NumTab_, 2) = "text" Then
             Size_Cell = 310
         ElseIf Tabel_(NumTab_, 2) = "num" Then
-            Size_Cell = 17 + 1
+            Size_Cell = 18
         ElseIf Tabel_(NumTab_, 2) = "label" Then
             Size_Cell = 110
         Else : FindTabIT = -1 : Exit Function
